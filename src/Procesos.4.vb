@@ -362,7 +362,7 @@ Partial Public Class Procesos
             Gestiona_Error("Impresion_Ahora.GuardaError", ex, True, False, False)
         End Try
     End Sub
-    Public Overloads Sub Gestiona_Error(ByVal aProceso As String, ByVal err As Exception, ByVal aCritico As Boolean, ByVal aAviso_Empleado As Boolean, ByVal aSoloPantalla As Boolean, ByVal aRow As DataRow, ByVal aIdError As String, aDescripError As String)
+    Public Sub Gestiona_Error(ByVal aProceso As String, ByVal err As Exception, ByVal aCritico As Boolean, ByVal aAviso_Empleado As Boolean, ByVal aSoloPantalla As Boolean, ByVal aRow As DataRow, ByVal aIdError As String, aDescripError As String)
         Try
             GuardaError(aRow, aIdError, aDescripError)
             Gestiona_Error(aProceso, err, aCritico, aAviso_Empleado, aSoloPantalla)
