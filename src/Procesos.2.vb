@@ -62,9 +62,9 @@ Partial Public Class Procesos
         Dim esSensei As Boolean = False
 
         Try
-            Call Inicializar_Firma()
-
             pCn = New AhoraConexion(Server, BBDD, User, Password)
+
+            Call Inicializar_Firma()
 
             If Not pCn.Conectar(_pError) Then
                 Call Gestiona_Error("Impresion_Ahora._ManedaEmail", _pError, True, False, False, Nothing, "Error conectando con la base de datos", _pError)

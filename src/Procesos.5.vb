@@ -190,7 +190,7 @@ Partial Public Class Procesos
         Dim subcarpeta As String = ""
         Try
             Dim lnombre As String = System.IO.Path.GetFileName(aFichero)
-            Path = pCn.DameValorCampo("SELECT Valor FROM LORNEVAN_Configuracion WHERE Parametro = 'PATHFICHEROS'", "").ToString
+            Path = pCn.DameValorCampo("SELECT Valor FROM CEESI_Configuracion WHERE Parametro = 'PATHFICHEROS'", "").ToString
             ' Dame_Ruta returns a path starting with "\", so PATHFICHEROS must not end with a
             ' separator or the path gets a doubled one.
             subcarpeta = Dame_Ruta(Left(lnombre, InStr(lnombre, "_") - 1))

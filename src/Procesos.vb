@@ -173,7 +173,7 @@ Partial Public Class Procesos
 
 
             ' The same listado check repeats in EnviarMail when the document is generated.
-            lSql = "SELECT Fichero FROM LORNEVAN_Listados WHERE Listado=" & SharedUtils.SQLString(lListadoIndicado)
+            lSql = "SELECT Fichero FROM CEESI_Listados WHERE Listado=" & SharedUtils.SQLString(lListadoIndicado)
             lFicheroPrint = pCn.DameValorCampo(lSql, "").ToString
             If lFicheroPrint.Length = 0 Then
                 lMsgError = "No hay un fichero asignado al listado " & lListadoIndicado
@@ -253,7 +253,7 @@ Partial Public Class Procesos
 
             ' The parameter is read only if its row exists, so a missing SENSEI_ACTIVO leaves
             ' lSensei False. The value is compared with "ON" case-insensitively.
-            Dim i_SensCnt As String = pCn.DameValorCampo("SELECT COUNT(1) FROM Lornevan_Configuracion  WHERE Parametro='SENSEI_ACTIVO'", "").ToString
+            Dim i_SensCnt As String = pCn.DameValorCampo("SELECT COUNT(1) FROM CEESI_Configuracion  WHERE Parametro='SENSEI_ACTIVO'", "").ToString
 
             If i_SensCnt <> "0" Then lSensei = (pCn.DameValorParametro("SENSEI_ACTIVO").ToUpper = "ON")
 
@@ -313,7 +313,7 @@ Partial Public Class Procesos
 
                 lAFormato = "Acrobat"
 
-                lSql = "SELECT Fichero FROM LORNEVAN_Listados WHERE Listado=" & SharedUtils.SQLString(lListado)
+                lSql = "SELECT Fichero FROM CEESI_Listados WHERE Listado=" & SharedUtils.SQLString(lListado)
                 lFichero_print = pCn.DameValorCampo(lSql, "").ToString
                 If Len(lFichero_print) = 0 Then
                     lFicheroMsg = "No hay un fichero asignado al listado " & lListado
@@ -355,7 +355,7 @@ Partial Public Class Procesos
                     ' When printing fails, the generated Documentos_LORNEVAN row and the files
                     ' from GeneraDocumento are removed. This leaves no document record pointing at
                     ' a PDF that was never produced.
-                    lSql = "DELETE FROM Documentos_LORNEVAN WHERE Id=" & lIdDocumentoGenerado
+                    lSql = "DELETE FROM Documentos_CEESI WHERE Id=" & lIdDocumentoGenerado
                     pCn.ExecuteSql(lSql, Nothing)
                     BorraFichero(lFichero_Mail)
                     BorraFichero(lFichero)
@@ -368,7 +368,7 @@ Partial Public Class Procesos
                     ' The temporary unsigned PDF is deleted whether or not signing succeeds. Only
                     ' the signed lFichero goes on to the mail.
                     If Not Firma_Documento(aIdEmpresa, lFichero_SF, lFichero, aEnvio, _pError) Then
-                        lSql = "DELETE FROM Documentos_LORNEVAN WHERE Id=" & lIdDocumentoGenerado
+                        lSql = "DELETE FROM Documentos_CEESI WHERE Id=" & lIdDocumentoGenerado
                         pCn.ExecuteSql(lSql, Nothing)
                         BorraFichero(lFichero_SF)
 

@@ -1,0 +1,31 @@
+#!/usr/bin/env bash
+# Arranca el servicio con mono-service y lo que necesita: PostgreSQL con db/ cargado (base "ahora",
+# creada si no existe), el servidor SMTP de pruebas (python3-aiosmtpd) y el sustituto de las API
+# (stubs/ApiServer). `bash iniciar.sh parar` lo detiene todo. Todo lo de la ejecución queda en
+# AHORA_RUN (por defecto /tmp/ahora): eventlog/, correo/ (buzón SMTP), impresoras/, api/ y *.pid.
+set -u
+cd "$(dirname "$0")"
+RUN="${AHORA_RUN:-/tmp/ahora}"
+SMTP_PUERTO="${SMTP_PUERTO:-2525}"
+API_PUERTO="${API_PUERTO:-8085}"
+
+if [ "${1:-}" = parar ]; then
+    for f in servicio.lock api.pid smtp.pid; do
+        [ -f "$RUN/$f" ] && kill "$(cat "$RUN/$f")" 2>/dev/null && rm -f "$RUN/$f"
+    done
+    exit 0
+fi
+
+mkdir -p "$RUN"/{eventlog,correo,impresoras,api,efactura,ficheros,listados}
+pg_ctlcluster 15 main start 2>/dev/null
+runuser -u postgres -- psql -Atqc "SELECT 1 FROM pg_database WHERE datname = 'ahora'" | grep -q 1 || bash db/crear.sh ahora || exit 1
+dotnet build src/App.vbproj -nologo -v q && dotnet build stubs/ApiServer/ApiServer.vbproj -nologo -v q || exit 1
+
+/usr/bin/python3 -m aiosmtpd -n -l "127.0.0.1:$SMTP_PUERTO" -c aiosmtpd.handlers.Mailbox "$RUN/correo" &
+echo $! > "$RUN/smtp.pid"
+mono stubs/ApiServer/bin/Debug/net48/ApiServer.exe "$API_PUERTO" ahora-b2b secreto-b2b ahora ahora \
+    "127.0.0.1:$SMTP_PUERTO" servicio@ahora.local "$RUN/api" > "$RUN/api.log" 2>&1 &
+echo $! > "$RUN/api.pid"
+
+export MONO_IOMAP=all MONO_EVENTLOG_TYPE="local:$RUN/eventlog" AHORA_IMPRESORAS="$RUN/impresoras"
+mono-service -l:"$RUN/servicio.lock" -d:src/bin/Debug/net48 src/bin/Debug/net48/App.exe

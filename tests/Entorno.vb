@@ -1,0 +1,115 @@
+Imports System.Data.Common
+Imports System.Diagnostics
+
+' Todas las pruebas comparten una base de datos: no se ejecutan en paralelo.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Entorno de las pruebas. La primera llamada crea de nuevo la base de datos de pruebas (variable
+''' AHORA_BBDD, por defecto ahora_test) con db/crear.sh y pone My.Settings a ella; los valores SQL
+''' van como parámetros @p0, @p1...
+''' </summary>
+Public Module Entorno
+
+    Private ReadOnly pBloqueo As New Object
+    Private pConexion As DbConnection
+    Private pTablasLimpiar As String
+
+    ''' <summary>
+    ''' Carpeta raíz del proyecto (la que contiene db/).
+    ''' </summary>
+    Public ReadOnly Property Raiz As String
+        Get
+            Dim lDir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+            Do Until File.Exists(Path.Combine(lDir.FullName, "db", "crear.sh"))
+                lDir = lDir.Parent
+            Loop
+            Return lDir.FullName
+        End Get
+    End Property
+
+    Public Sub Preparar()
+        SyncLock pBloqueo
+            If pConexion IsNot Nothing Then Return
+            Dim lBBDD As String = If(Environment.GetEnvironmentVariable("AHORA_BBDD"), "ahora_test")
+            Dim lInfo As New ProcessStartInfo("bash", "db/crear.sh " & lBBDD) With {.WorkingDirectory = Raiz, .UseShellExecute = False, .RedirectStandardError = True}
+            Using lProceso As Process = Process.Start(lInfo)
+                Dim lErrores As String = lProceso.StandardError.ReadToEnd()
+                lProceso.WaitForExit()
+                If lProceso.ExitCode <> 0 Then Throw New Exception("db/crear.sh " & lBBDD & ": " & lErrores)
+            End Using
+            With Global.My.MySettings.Default
+                .Server = "localhost" : .BBDD = lBBDD : .User = "ahora" : .Password = "ahora"
+                .IdEmpresa = 1 : .IdDelegacion = -1
+            End With
+            pConexion = SqlServer.SqlServerFactory.Instance.CreateConnection()
+            pConexion.ConnectionString = Conexion().ConnectionString
+            pConexion.Open()
+            ' Las tablas que ya traen filas (catálogos de db/) no se vacían en Limpiar.
+            Dim lTablas As New List(Of String)
+            For Each lFila As DataRow In Consulta("SELECT tablename FROM pg_tables WHERE schemaname = 'public'").Rows
+                If Not CBool(Valor("SELECT EXISTS (SELECT 1 FROM " & lFila(0).ToString & ")")) Then lTablas.Add(lFila(0).ToString)
+            Next
+            pTablasLimpiar = String.Join(", ", lTablas)
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Conexión nueva, sin abrir, a la base de datos de pruebas.
+    ''' </summary>
+    Public Function Conexion() As AhoraConexion
+        Preparar()
+        With Global.My.MySettings.Default
+            Return New AhoraConexion(.Server, .BBDD, .User, .Password)
+        End With
+    End Function
+
+    ''' <summary>
+    ''' Vacía las tablas de los trabajos (todas salvo los catálogos) y reinicia sus contadores.
+    ''' </summary>
+    Public Sub Limpiar()
+        Preparar()
+        Ejecutar("TRUNCATE " & pTablasLimpiar & " RESTART IDENTITY")
+    End Sub
+
+    Public Sub Ejecutar(ByVal aSql As String, ParamArray aValores() As Object)
+        Using lComando As DbCommand = Comando(aSql, aValores)
+            lComando.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Public Function Valor(ByVal aSql As String, ParamArray aValores() As Object) As Object
+        Using lComando As DbCommand = Comando(aSql, aValores)
+            Return lComando.ExecuteScalar()
+        End Using
+    End Function
+
+    Public Function Consulta(ByVal aSql As String, ParamArray aValores() As Object) As DataTable
+        Using lComando As DbCommand = Comando(aSql, aValores), lLector As DbDataReader = lComando.ExecuteReader()
+            Dim lTabla As New DataTable
+            lTabla.Load(lLector)
+            Return lTabla
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Da valor a un parámetro de CEESI_Configuracion.
+    ''' </summary>
+    Public Sub Parametro(ByVal aParametro As String, ByVal aValor As String)
+        Ejecutar("INSERT INTO CEESI_Configuracion (Parametro, Valor) VALUES (@p0, @p1) ON CONFLICT (Parametro) DO UPDATE SET Valor = EXCLUDED.Valor", aParametro, aValor)
+    End Sub
+
+    Private Function Comando(ByVal aSql As String, ByVal aValores() As Object) As DbCommand
+        Preparar()
+        Dim lComando As DbCommand = pConexion.CreateCommand()
+        lComando.CommandText = aSql
+        For i As Integer = 0 To aValores.Length - 1
+            Dim lParam As DbParameter = lComando.CreateParameter()
+            lParam.ParameterName = "@p" & i
+            lParam.Value = If(aValores(i), DBNull.Value)
+            lComando.Parameters.Add(lParam)
+        Next
+        Return lComando
+    End Function
+
+End Module
