@@ -19,6 +19,17 @@ fi
 mkdir -p "$RUN"/{eventlog,correo,impresoras,api,efactura,ficheros,listados}
 pg_ctlcluster 15 main start 2>/dev/null
 runuser -u postgres -- psql -Atqc "SELECT 1 FROM pg_database WHERE datname = 'ahora'" | grep -q 1 || bash db/crear.sh ahora || exit 1
+# Parámetros del ERP que apuntan a esta máquina; los que ya existan no se tocan.
+PGPASSWORD=ahora psql -X -q -h 127.0.0.1 -U ahora -d ahora -v run="$RUN" -v smtp="127.0.0.1:$SMTP_PUERTO" \
+    -v api="http://127.0.0.1:$API_PUERTO/" <<'SQL' || exit 1
+INSERT INTO CEESI_Configuracion (Parametro, Valor) VALUES
+    ('ENVIO_CORREO_AUTOMATICO', 'ON'), ('SERVIDOR_CORREO', :'smtp'), ('SMTP_TIPO_CORREO', '3'),
+    ('CUENTA_CORREO', 'servicio@ahora.local'), ('USUARIO_CORREO', 'servicio'), ('PASSWORD_CORREO', ''),
+    ('NUM_FAC_ENVIO', '0'), ('ENVIO_CORREO_AUTOMATIVO_MAXERROR_AVISO', '3'), ('EFACTURA_CORREO_USUARIO', 'OFF'),
+    ('DIRECTORIO_EFACTURA', :'run' || '/efactura'), ('PATHLISTADOS', :'run' || '/listados'),
+    ('PATHFICHEROS', :'run' || '/ficheros'), ('API_URL', :'api')
+ON CONFLICT (Parametro) DO NOTHING;
+SQL
 dotnet build src/App.vbproj -nologo -v q && dotnet build stubs/ApiServer/ApiServer.vbproj -nologo -v q || exit 1
 
 /usr/bin/python3 -m aiosmtpd -n -l "127.0.0.1:$SMTP_PUERTO" -c aiosmtpd.handlers.Mailbox "$RUN/correo" &
