@@ -39,4 +39,4 @@ mono stubs/ApiServer/bin/Debug/net48/ApiServer.exe "$API_PUERTO" ahora-b2b secre
 echo $! > "$RUN/api.pid"
 
 export MONO_IOMAP=all MONO_EVENTLOG_TYPE="local:$RUN/eventlog" AHORA_IMPRESORAS="$RUN/impresoras"
-mono-service -l:"$RUN/servicio.lock" -d:src/bin/Debug/net48 src/bin/Debug/net48/App.exe
+mono-service -l:"$RUN/servicio.lock" -d:"$PWD/src/bin/Debug/net48" "$PWD/src/bin/Debug/net48/App.exe"
