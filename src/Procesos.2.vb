@@ -440,13 +440,12 @@ Partial Public Class Procesos
 
                             sql = "SELECT Fichero FROM CEESI_Listados WHERE Listado=" & SQLString(Listado)
 
-                            If Len(sql) = 0 Then
+                            Fichero_Listado = pCn.DameValorCampo(sql, "").ToString
+                            If Len(Fichero_Listado) = 0 Then
                                 sError = "No hay un fichero asignado al listado " & Listado
                                 Call Gestiona_Error("Impresion_Ahora._MandaEmail", sError, True, False, False, dr, "Fichero no informado", sError)
                                 Continue For
                             End If
-
-                            Fichero_Listado = pCn.DameValorCampo(sql, "").ToString
 
                             ' Strips a leading backslash so the joined path does not end up with a
                             ' doubled separator.

@@ -174,7 +174,9 @@ Partial Public Class Procesos
     Public Shared Sub Save_Message2(lMessage As MimeMessage, lPath As String, lFileName As String)
         Try
 
-            lMessage.WriteTo(New FileStream(lPath & lFileName, FileMode.Create))
+            Using lFlujo As New FileStream(lPath & lFileName, FileMode.Create)
+                lMessage.WriteTo(lFlujo)
+            End Using
 
         Catch ex As Exception
         End Try
@@ -765,7 +767,7 @@ Partial Public Class Procesos
             Using client As New HttpClient(handler)
                 ' This setting is process-wide and affects every later connection in the service,
                 ' not just this client.
-                Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+                System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
                 ' .Result blocks the calling thread until the response arrives. A non-success
                 ' status throws with the status code, reason and response body.

@@ -227,7 +227,7 @@ Partial Public Class Procesos
 									Dim IdDocum As Integer
 									' IdDocum identifies the Documentos_CEESI row that is deleted
 									' below if PDF generation fails.
-									GeneraDocumento("Factura", IdDoc, "Fichero", 0, ficheroAPI, ficheroFacturaFirmado, "", 1, 1, infoFactura, IdDocum)
+									GeneraDocumento("Factura", IdDocObjeto, "Fichero", 0, ficheroAPI, ficheroFacturaFirmado, "", 1, 1, infoFactura, IdDocum)
 									Dim Where_List As String = aRow("Where_Listado").ToString
 
 									' If the PDF fails, the document row and the file from

@@ -94,7 +94,7 @@ Partial Public Class Procesos
                 EnviaCorreoClasicoPorOAuth2(MailMessage)
             Else
                 Using SmtpService = New MailKit.Net.Smtp.SmtpClient
-                    Dim lCred As New Net.NetworkCredential(aUsuario, aPwd)
+                    Dim lCred As New System.Net.NetworkCredential(aUsuario, aPwd)
                     ' Types: 0 is plain with authentication, 1 is STARTTLS, 2 is implicit TLS, 3
                     ' is no authentication, and any other value is Auto. Types 2 and other values
                     ' authenticate only if the server advertises AUTH.
@@ -282,7 +282,7 @@ Partial Public Class Procesos
             End If
 
             If Not pOAuth2 Then
-                Dim lCred As New Net.NetworkCredential(lUsuario, lPwd)
+                Dim lCred As New System.Net.NetworkCredential(lUsuario, lPwd)
 
                 ' Here the default-port lookup runs only for SMTP sending, not for OAuth2.
                 If lPuerto = 0 Then

@@ -454,7 +454,7 @@ Partial Public Class Procesos
 
                 lRegistro.Objeto = aEnvio("Objeto").ToString
                 lRegistro.EsAdjunto = False
-                lRegistros.Add(lRegistro)
+                If lFichero.Length > 0 Then lRegistros.Add(lRegistro)
                 'Anexos al correo Sin Sensei
                 If Not EstandarArchivosAdjuntos(lIdDoc, lFichero_Mail, aEnvio, lRegistros, lMsgError) Then
                     Return False
@@ -552,6 +552,7 @@ Partial Public Class Procesos
                     lExiste = System.IO.File.Exists(lFichero)
                     If Not lExiste Then
                         Gestiona_Error("Impresion_Ahora.EstandarArchivosAdjuntos", "Error adjuntando documentos al correo", True, False, False, aEnvio, "Error adjuntando documentos", "El archivo " & lFichero & " no existe.")
+                        aRegistros.Clear()
                         Return False
                     End If
 
@@ -624,6 +625,7 @@ Partial Public Class Procesos
                     lExiste = System.IO.File.Exists(lFichero)
                     If Not lExiste Then
                         Gestiona_Error("Impresion_Ahora.SenseiArchivosAdjuntos", "Error adjuntando documentos al correo", True, False, False, aEnvio, "Error adjuntando documentos", "El archivo " & lFichero & " no existe.")
+                        aRegistros.Clear()
                         Return False
                     End If
 
