@@ -16,7 +16,7 @@ if [ "${1:-}" = parar ]; then
     exit 0
 fi
 
-mkdir -p "$RUN"/{eventlog,correo,impresoras,api,efactura,ficheros,listados}
+mkdir -p "$RUN"/{eventlog,impresoras,api,efactura,ficheros,listados}
 pg_ctlcluster 15 main start 2>/dev/null
 runuser -u postgres -- psql -Atqc "SELECT 1 FROM pg_database WHERE datname = 'ahora'" | grep -q 1 || bash db/crear.sh ahora || exit 1
 # Parámetros del ERP que apuntan a esta máquina; los que ya existan no se tocan.

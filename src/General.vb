@@ -25,22 +25,23 @@ Namespace Impresion_Ahora
 
             ''' <summary>
             ''' Estados de FACe_Pendientes y FACe_Consultar_FacturasAPI (IdEstado). El código escribe 8
-            ''' (Getting_Data) para un estado no final, que se vuelve a consultar, y 9 para uno final.
+            ''' (Getting_Data) para un estado no final, que se vuelve a consultar, y 9 para uno final. Son
+            ''' constantes enteras porque el código las pone en el SQL con String.Format.
             ''' </summary>
-            Public Enum Estado_B2B
-                Pendiente = 0
-                Yendo = 1
-                ULBL_Ab = 2
-                Consultando_Estado = 3
-                Enviado = 4
-                Obteniendo_Factura = 5
-                [Error] = 6
-                Cambiando_Estado = 7
-                Getting_Data = 8
-                Pase_Estado = 10
-                Enviando_GestionDocumental = 11
-                Error_Consulta = 12
-            End Enum
+            Public NotInheritable Class Estado_B2B
+                Public Const Pendiente As Integer = 0
+                Public Const Yendo As Integer = 1
+                Public Const ULBL_Ab As Integer = 2
+                Public Const Consultando_Estado As Integer = 3
+                Public Const Enviado As Integer = 4
+                Public Const Obteniendo_Factura As Integer = 5
+                Public Const [Error] As Integer = 6
+                Public Const Cambiando_Estado As Integer = 7
+                Public Const Getting_Data As Integer = 8
+                Public Const Pase_Estado As Integer = 10
+                Public Const Enviando_GestionDocumental As Integer = 11
+                Public Const Error_Consulta As Integer = 12
+            End Class
 
             ''' <summary>
             ''' Tipos de contenido de las peticiones a la API.

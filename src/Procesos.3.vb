@@ -582,6 +582,7 @@ Partial Public Class Procesos
             End Try
 
         Catch ex As Exception
+            lRet = False
             aError = ex.Message
             Gestiona_Error("Impresion_Ahora._MandaEmail.Firma_Documento", ex, True, False, False, aRow, "Error en proceso firma", aError)
         End Try

@@ -273,8 +273,8 @@ Public Class SrvImprimir
                 pProcesos.User = My.Settings.User
                 pProcesos.Password = pPass
 
-                Using pProcesos._APIFACe()
-
+                Using lTarea As Task(Of Boolean) = pProcesos._APIFACe()
+                    lTarea.Wait()
                 End Using
 
             End If

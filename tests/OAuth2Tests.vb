@@ -57,9 +57,10 @@ Public Class OAuth2Tests
     <Fact>
     Public Sub TokenRechazadoNoSeEnvia()
         Entorno.Ejecutar("UPDATE ABH_Integraciones SET PasswordAPI = 'otra'")
+        Dim lCorreos As Integer = pApi.Correos().Length
 
         Assert.Contains("Usuario o contraseña de la API incorrectos", Envia(pApi.Url).Message)
-        Assert.Empty(pApi.Correos())
+        Assert.Equal(lCorreos, pApi.Correos().Length)
     End Sub
 
     <Fact>
