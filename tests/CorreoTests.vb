@@ -1,6 +1,4 @@
 Imports System.Diagnostics
-Imports System.Net.Sockets
-Imports System.Threading
 Imports MimeKit
 
 ''' <summary>
@@ -10,22 +8,12 @@ Imports MimeKit
 Public Class ServidorSmtp
     Implements IDisposable
 
-    Public ReadOnly Puerto As Integer = ServidoresApi.PuertoLibre()
+    Public ReadOnly Puerto As Integer = Entorno.PuertoLibre()
     Private ReadOnly pBuzon As String = Path.Combine(Path.GetTempPath(), "buzon_" & Guid.NewGuid().ToString("N"))
     Private ReadOnly pProceso As Process
 
     Public Sub New()
-        pProceso = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"-m aiosmtpd -n -l 127.0.0.1:{Puerto} -c aiosmtpd.handlers.Mailbox ""{pBuzon}""") With {.UseShellExecute = False})
-        For i As Integer = 1 To 100
-            Try
-                Using lCliente As New TcpClient("127.0.0.1", Puerto)
-                    Return
-                End Using
-            Catch ex As SocketException
-                Thread.Sleep(200)
-            End Try
-        Next
-        Throw New Exception("aiosmtpd no escucha en el puerto " & Puerto)
+        pProceso = Entorno.Arranca("/usr/bin/python3", $"-m aiosmtpd -n -l 127.0.0.1:{Puerto} -c aiosmtpd.handlers.Mailbox ""{pBuzon}""", Puerto)
     End Sub
 
     ''' <summary>Correos recibidos, por orden de llegada.</summary>

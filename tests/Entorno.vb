@@ -1,5 +1,7 @@
 Imports System.Data.Common
 Imports System.Diagnostics
+Imports System.Net.Sockets
+Imports System.Threading
 
 ' Todas las pruebas comparten una base de datos: no se ejecutan en paralelo.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -98,6 +100,40 @@ Public Module Entorno
     Public Sub Parametro(ByVal aParametro As String, ByVal aValor As String)
         Ejecutar("INSERT INTO CEESI_Configuracion (Parametro, Valor) VALUES (@p0, @p1) ON CONFLICT (Parametro) DO UPDATE SET Valor = EXCLUDED.Valor", aParametro, aValor)
     End Sub
+
+    Public Function PuertoLibre() As Integer
+        Dim lEscucha As New TcpListener(Net.IPAddress.Loopback, 0)
+        lEscucha.Start()
+        Dim lPuerto As Integer = CType(lEscucha.LocalEndpoint, Net.IPEndPoint).Port
+        lEscucha.Stop()
+        Return lPuerto
+    End Function
+
+    ''' <summary>
+    ''' Arranca un servidor (aiosmtpd, ApiServer) y espera a que escuche en su puerto.
+    ''' </summary>
+    Public Function Arranca(ByVal aPrograma As String, ByVal aArgumentos As String, ByVal aPuerto As Integer) As Process
+        Dim lProceso As Process = Process.Start(New ProcessStartInfo(aPrograma, aArgumentos) With {.UseShellExecute = False})
+        For i As Integer = 1 To 100
+            Try
+                Using lCliente As New TcpClient("127.0.0.1", aPuerto)
+                    Return lProceso
+                End Using
+            Catch ex As SocketException
+                Thread.Sleep(200)
+            End Try
+        Next
+        Throw New Exception(aPrograma & " no escucha en el puerto " & aPuerto)
+    End Function
+
+    ''' <summary>
+    ''' Entradas del registro de eventos (MONO_EVENTLOG_TYPE=local:carpeta) escritas desde aDesde.
+    ''' </summary>
+    Public Function Registro(ByVal aDesde As DateTime) As String
+        Dim lCarpeta As String = Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE").Substring("local:".Length)
+        Return String.Join(vbLf, Directory.GetFiles(lCarpeta, "*.log", SearchOption.AllDirectories).
+                           Where(Function(f) File.GetLastWriteTime(f) >= aDesde).Select(AddressOf File.ReadAllText))
+    End Function
 
     Private Function Comando(ByVal aSql As String, ByVal aValores() As Object) As DbCommand
         Preparar()

@@ -1,7 +1,6 @@
 Imports System.Diagnostics
 Imports System.IO.Compression
 Imports System.Net.Http
-Imports System.Net.Sockets
 Imports System.Threading
 
 ''' <summary>
@@ -18,11 +17,11 @@ Public Class ServidoresApi
     Private ReadOnly pProcesos As New List(Of Process)
 
     Public Sub New()
-        Dim lSmtp As Integer = PuertoLibre(), lApi As Integer = PuertoLibre()
+        Dim lSmtp As Integer = Entorno.PuertoLibre(), lApi As Integer = Entorno.PuertoLibre()
         Dim lServidor As String = Path.Combine(Entorno.Raiz, "stubs", "ApiServer", "bin", "Debug", "net48", "ApiServer.exe")
         Directory.CreateDirectory(Carpeta)
-        Inicia(If(File.Exists("/usr/bin/python3"), "/usr/bin/python3", "python3"), $"-m aiosmtpd -n -l 127.0.0.1:{lSmtp} -c aiosmtpd.handlers.Mailbox ""{Path.Combine(Carpeta, "buzon")}""", lSmtp)
-        Inicia("mono", $"""{lServidor}"" {lApi} {CLIENTE} {SECRETO} {USUARIO} {CLAVE} 127.0.0.1:{lSmtp} {CUENTA} ""{Carpeta}""", lApi)
+        pProcesos.Add(Entorno.Arranca(If(File.Exists("/usr/bin/python3"), "/usr/bin/python3", "python3"), $"-m aiosmtpd -n -l 127.0.0.1:{lSmtp} -c aiosmtpd.handlers.Mailbox ""{Path.Combine(Carpeta, "buzon")}""", lSmtp))
+        pProcesos.Add(Entorno.Arranca("mono", $"""{lServidor}"" {lApi} {CLIENTE} {SECRETO} {USUARIO} {CLAVE} 127.0.0.1:{lSmtp} {CUENTA} ""{Carpeta}""", lApi))
         Url = $"http://127.0.0.1:{lApi}/"
     End Sub
 
@@ -31,29 +30,6 @@ Public Class ServidoresApi
         Dim lNuevos As String = Path.Combine(Carpeta, "buzon", "new")
         Return If(Directory.Exists(lNuevos), Directory.GetFiles(lNuevos), New String() {})
     End Function
-
-    Public Shared Function PuertoLibre() As Integer
-        Dim lEscucha As New TcpListener(Net.IPAddress.Loopback, 0)
-        lEscucha.Start()
-        Dim lPuerto As Integer = CType(lEscucha.LocalEndpoint, Net.IPEndPoint).Port
-        lEscucha.Stop()
-        Return lPuerto
-    End Function
-
-    ' Arranca el proceso y espera a que escuche en su puerto
-    Private Sub Inicia(aPrograma As String, aArgumentos As String, aPuerto As Integer)
-        pProcesos.Add(Process.Start(New ProcessStartInfo(aPrograma, aArgumentos) With {.UseShellExecute = False}))
-        For i As Integer = 1 To 100
-            Try
-                Using lCliente As New TcpClient("127.0.0.1", aPuerto)
-                    Return
-                End Using
-            Catch ex As SocketException
-                Thread.Sleep(200)
-            End Try
-        Next
-        Throw New Exception(aPrograma & " no escucha en el puerto " & aPuerto)
-    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each lProceso As Process In pProcesos

@@ -112,13 +112,6 @@ Public Class FirmaTests
         Return lPdf
     End Function
 
-    ' Entradas del registro de eventos (MONO_EVENTLOG_TYPE=local:carpeta) escritas durante la prueba
-    Private Function Registro() As String
-        Dim lCarpeta As String = Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE").Substring("local:".Length)
-        Return String.Join(vbLf, Directory.GetFiles(lCarpeta, "*.log", SearchOption.AllDirectories).
-                           Where(Function(f) File.GetLastWriteTime(f) >= pInicio).Select(AddressOf File.ReadAllText))
-    End Function
-
     Private Shared Function Salida(aPrograma As String, aArgumentos As String) As String
         Dim lInfo As New ProcessStartInfo(aPrograma, aArgumentos) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         Using lProceso As Process = Process.Start(lInfo)
@@ -131,7 +124,7 @@ Public Class FirmaTests
 
     ' Escucha una petición en 127.0.0.1 y contesta aRespuesta con aEstado; la tarea da el tipo y el cuerpo recibidos
     Private Shared Function Escucha(aRespuesta As Byte(), aEstado As Integer, ByRef aUrl As String) As Task(Of Tuple(Of String, Byte()))
-        aUrl = "http://127.0.0.1:" & ServidoresApi.PuertoLibre() & "/"
+        aUrl = "http://127.0.0.1:" & Entorno.PuertoLibre() & "/"
         Dim lEscucha As New HttpListener
         lEscucha.Prefixes.Add(aUrl)
         lEscucha.Start()
@@ -191,7 +184,7 @@ Public Class FirmaTests
         Assert.False(pProcesos.FirmaXML("", Factura(), 1, pError))
         Assert.Equal("FirmaXML.No se encontró certificado para la empresa 1", pError)
         Assert.False(pProcesos.Firma_Documento(1, Pdf(), Path.Combine(pCarpeta, "F0001.PDF"), Nothing, pError))
-        Assert.Contains("Empresa sin certificado", Registro())
+        Assert.Contains("Empresa sin certificado", Entorno.Registro(pInicio))
     End Sub
 
     <Fact>
@@ -203,7 +196,7 @@ Public Class FirmaTests
         Assert.StartsWith("FirmaXML.FirmaXML. No se pudo acceder al certificado de firma", pError)
         Assert.True(File.Exists(lXml))
         Assert.False(pProcesos.Firma_Documento(1, Pdf(), Path.Combine(pCarpeta, "F0001.PDF"), Nothing, pError))
-        Assert.Contains("No hay certificado con clave privada para firmar", Registro())
+        Assert.Contains("No hay certificado con clave privada para firmar", Entorno.Registro(pInicio))
         Assert.False(File.Exists(Path.Combine(pCarpeta, "F0001.PDF")))
     End Sub
 
@@ -212,7 +205,7 @@ Public Class FirmaTests
         Certificado(Now.AddYears(1))
 
         Assert.False(pProcesos.Firma_Documento(1, Pdf("clave"), Path.Combine(pCarpeta, "F0001.PDF"), Nothing, pError))
-        Assert.Contains("Documento ya firmado", Registro())
+        Assert.Contains("Documento ya firmado", Entorno.Registro(pInicio))
         Assert.False(File.Exists(Path.Combine(pCarpeta, "F0001.PDF")))
     End Sub
 

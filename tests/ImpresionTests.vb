@@ -47,13 +47,6 @@ Public Class ImpresionTests
         Return CInt(Entorno.Valor("SELECT Activo FROM Ahora_Servicio_Impresion WHERE IdListado = @p0", aId))
     End Function
 
-    ' Entradas del registro de eventos (MONO_EVENTLOG_TYPE=local:carpeta) escritas durante la prueba
-    Private Function Registro() As String
-        Dim lCarpeta As String = Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE").Substring("local:".Length)
-        Return String.Join(vbLf, Directory.GetFiles(lCarpeta, "*.log", SearchOption.AllDirectories).
-                           Where(Function(f) File.GetLastWriteTime(f) >= pInicio).Select(AddressOf File.ReadAllText))
-    End Function
-
     <Fact>
     Public Sub Ciclo_ImprimeLasCopiasEnSuImpresoraYEjecutaLaPostEjecucion()
         Encola(901, "Factura.rpt", "Oficina", "UPDATE Ahora_Servicio_Impresion SET Prioridad = 5 WHERE IdListado = 901",
@@ -77,7 +70,7 @@ Public Class ImpresionTests
         Assert.Equal(2, Impresos("Con").Length)
         Assert.Empty(Impresos("Sin"))
         Assert.Equal(1, Activo(903))
-        Assert.Contains("(Listado 903): Debe de existir condición de comprobación", Registro())
+        Assert.Contains("(Listado 903): Debe de existir condición de comprobación", Entorno.Registro(pInicio))
     End Sub
 
     <Fact>
@@ -90,7 +83,7 @@ Public Class ImpresionTests
         Assert.Empty(Impresos("Oficina"))
         Assert.Equal(1, Activo(904))
         Assert.Equal(1, Activo(905))
-        Assert.Contains("ImprimirEnviarObjeto (Listado 905)", Registro())
+        Assert.Contains("ImprimirEnviarObjeto (Listado 905)", Entorno.Registro(pInicio))
     End Sub
 
 End Class

@@ -51,7 +51,7 @@ Public Class OAuth2Tests
 
     <Fact>
     Public Sub ApiApagadaNoSeEnvia()
-        Assert.Contains("API OFFLINE", Envia("http://127.0.0.1:" & ServidoresApi.PuertoLibre() & "/").Message)
+        Assert.Contains("API OFFLINE", Envia("http://127.0.0.1:" & Entorno.PuertoLibre() & "/").Message)
     End Sub
 
     <Fact>
@@ -65,7 +65,7 @@ Public Class OAuth2Tests
 
     <Fact>
     Public Sub RespuestaDeTokenSinResponseEsError()
-        Dim lUrl As String = "http://127.0.0.1:" & ServidoresApi.PuertoLibre() & "/"
+        Dim lUrl As String = "http://127.0.0.1:" & Entorno.PuertoLibre() & "/"
         Using lEscucha As New HttpListener
             lEscucha.Prefixes.Add(lUrl)
             lEscucha.Start()
