@@ -39,6 +39,15 @@ Public Class ServicioTests
         Assert.Equal("SqlServer.PostgreSQL", lServicio.GetConfigurationValue("ProveedorBD"))
     End Sub
 
+    <Fact>
+    Public Sub LaOrdenFrecuencyEncuentraSuValorEnLaConfiguracion()
+        ' La orden FRECUENCY de la tubería guarda el valor en este nodo del App.exe.config
+        Dim lConfiguracion As New Xml.XmlDocument()
+        lConfiguracion.Load(Path.Combine(Entorno.Raiz, "src", "bin", "Debug", "net48", "App.exe.config"))
+        Dim lNodo = lConfiguracion.SelectSingleNode("/configuration/userSettings/My.MySettings/setting[@name='Frecuencia']/value")
+        Assert.Equal(Global.My.MySettings.Default.Properties("Frecuencia").DefaultValue.ToString(), lNodo.InnerText)
+    End Sub
+
     Private Shared Function LeeRegistro(aCarpeta As String) As String
         If Not Directory.Exists(aCarpeta) Then Return ""
         Return String.Join(vbLf, Directory.GetFiles(aCarpeta, "*.log", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
