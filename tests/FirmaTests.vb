@@ -24,9 +24,6 @@ Public Class FirmaTests
 
     Public Sub New()
         Entorno.Limpiar()
-        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE")) Then
-            Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Path.Combine(Path.GetTempPath(), "ahora-eventlog-pruebas"))
-        End If
         Directory.CreateDirectory(pCarpeta)
         With Global.My.MySettings.Default
             pProcesos.Server = .Server : pProcesos.BBDD = .BBDD : pProcesos.User = .User : pProcesos.Password = .Password

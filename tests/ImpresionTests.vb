@@ -13,9 +13,6 @@ Public Class ImpresionTests
     Public Sub New()
         Entorno.Limpiar()
         Environment.SetEnvironmentVariable("AHORA_IMPRESORAS", pImpresoras)
-        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE")) Then
-            Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Path.Combine(Path.GetTempPath(), "ahora-eventlog-pruebas"))
-        End If
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
