@@ -352,7 +352,7 @@ Partial Public Class Procesos
                 ' from an earlier send on the same instance from carrying over.
                 pReportSql = vbNullString
                 If Not ImprimirGenerarPDF(lDoc, lObjeto, lWHEREList, lFichero_print, lFichero_SF, _pError) Then
-                    ' When printing fails, the generated Documentos_LORNEVAN row and the files
+                    ' When printing fails, the generated Documentos_CEESI row and the files
                     ' from GeneraDocumento are removed. This leaves no document record pointing at
                     ' a PDF that was never produced.
                     lSql = "DELETE FROM Documentos_CEESI WHERE Id=" & lIdDocumentoGenerado
@@ -547,12 +547,11 @@ Partial Public Class Procesos
                     End If
                     lFichero = lPathFicheros & lFichero
 
-                    ' A single missing annex aborts the whole send, so a mail is never sent with
-                    ' only some of its attachments.
+                    ' A missing annex is recorded and ends the list with False. EnviarMail then
+                    ' sends nothing; _MandaEmail records the error and sends what was attached.
                     lExiste = System.IO.File.Exists(lFichero)
                     If Not lExiste Then
                         Gestiona_Error("Impresion_Ahora.EstandarArchivosAdjuntos", "Error adjuntando documentos al correo", True, False, False, aEnvio, "Error adjuntando documentos", "El archivo " & lFichero & " no existe.")
-                        aRegistros.Clear()
                         Return False
                     End If
 
@@ -625,7 +624,6 @@ Partial Public Class Procesos
                     lExiste = System.IO.File.Exists(lFichero)
                     If Not lExiste Then
                         Gestiona_Error("Impresion_Ahora.SenseiArchivosAdjuntos", "Error adjuntando documentos al correo", True, False, False, aEnvio, "Error adjuntando documentos", "El archivo " & lFichero & " no existe.")
-                        aRegistros.Clear()
                         Return False
                     End If
 

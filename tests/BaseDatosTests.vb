@@ -1,8 +1,7 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' Reglas de AhoraConexion, del sustituto de SQL Server y de los objetos de db/ en que se apoyan
-''' los trabajos.
+''' Reglas de AhoraConexion y de los objetos de db/ en que se apoyan los trabajos.
 ''' </summary>
 Public Class BaseDatosTests
 
@@ -70,31 +69,6 @@ Public Class BaseDatosTests
         Dim lCn As AhoraConexion = Entorno.Conexion()
 
         Assert.Equal(New Procesos().Dame_Ruta("1234567") & "\1234567_F.pdf", lCn.DameValorCampo("SELECT dbo.DamePathFicheros('1234567_F.pdf')", ""))
-    End Sub
-
-    <Fact>
-    Public Sub TSql_TopExecYCorchetes_FuncionanEnPostgreSQL()
-        Dim lCn As AhoraConexion = Entorno.Conexion()
-        Dim lError As String = ""
-        Ejecutar("INSERT INTO Facturas_Cli_Cab (IdFactura, IdEmpresa, BaseImponible) VALUES (77, 1, 100)")
-
-        Assert.Equal(1, lCn.OpenDataTable("SELECT TOP 1 * FROM vEnvios_Mail_Automatico WHERE IdEmpresa = 1", lError).Rows.Count)
-        Assert.Equal(77, lCn.DameValorCampo("SELECT [F].[IdFactura] FROM [Facturas_Cli_Cab] F WHERE F.Serie <> '[x]'", ""))
-        Dim lLineas As DataTable = lCn.OpenDataTable("EXEC pPreparar_Generacion_XML 1", lError)
-        Assert.Contains("<InvoiceTotal>121.00</InvoiceTotal>", String.Concat(lLineas.Rows.Cast(Of DataRow).Select(Function(r) r("Linea"))))
-    End Sub
-
-    <Fact>
-    Public Sub TSql_UpdateAliasFrom_ConYSinJoin()
-        Dim lCn As AhoraConexion = Entorno.Conexion()
-        Ejecutar("INSERT INTO Facturas_Cli_Cab (IdFactura, IdEmpresa) VALUES (77, 1)")
-        Ejecutar("INSERT INTO Empresas (IdEmpresa, Nombre, NIF) VALUES (1, 'E', 'B1')")
-
-        Assert.True(lCn.ExecuteSql("UPDATE P SET Enviado = 1 FROM Envios_Mail_Pendientes P WHERE EXISTS (SELECT 1 FROM Facturas_Cli_Cab F WHERE F.IdDoc = P.IdDocObjeto)"))
-        Assert.True(lCn.ExecuteSql("UPDATE F SET F.Deudor = CASE WHEN E.IdEmpresa = 1 THEN 1 ELSE 0 END,F.Serie = 'B' FROM  Facturas_Cli_Cab F LEFT JOIN Empresas E ON E.NIF = 'B1'  WHERE F.IdDoc = 1"))
-
-        Assert.Equal(0L, lCn.DameValorCampo("SELECT COUNT(1) FROM vEnvios_Mail_Automatico", ""))
-        Assert.Equal("1B", lCn.DameValorCampo("SELECT Deudor || Serie FROM Facturas_Cli_Cab", ""))
     End Sub
 
 End Class

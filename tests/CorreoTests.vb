@@ -166,15 +166,17 @@ Public Class CorreoTests
     End Sub
 
     <Fact>
-    Public Sub AnexoQueFalta_NoSeEnviaElCorreo()
-        Dim lId As Integer = Pendiente("Albaranes", 1, "cliente@ejemplo.es")
-        Entorno.Ejecutar("INSERT INTO Documentos_CEESI (Objeto, IdDocObjeto, Nombre, Documento, Anexo) VALUES ('Albaranes', 1, 'Condiciones.pdf', '90_Condiciones.pdf', 1)")
+    Public Sub AgrupadoConAnexoQueFalta_SeRegistraYSeMandanLosPdf()
+        Entorno.Parametro("ENVIO_CORREO_AUTOMATICO_AGRUPACION_CAMPOS", "EMAIL")
+        Dim lIds As Integer() = {Pendiente("Albaranes", 1, "cliente@ejemplo.es"), Pendiente("Albaranes", 2, "cliente@ejemplo.es")}
+        Entorno.Ejecutar("INSERT INTO Documentos_CEESI (Objeto, IdDocObjeto, Nombre, Documento, Anexo) VALUES ('Albaranes', 2, 'Condiciones.pdf', '90_Condiciones.pdf', 1)")
 
         Assert.True(MandaEmail())
 
-        Assert.Empty(pSmtp.Recibidos())
-        Assert.Contains("90_Condiciones.pdf no existe", ErroresDe(1))
-        Assert.Equal(0, Enviado(lId))
+        Dim lCorreo As MimeMessage = Assert.Single(pSmtp.Recibidos())
+        Assert.Equal("Documento 1.pdf,Documento 2.pdf", String.Join(",", lCorreo.Attachments.Select(Function(a) a.ContentDisposition.FileName)))
+        Assert.Contains("90_Condiciones.pdf no existe", ErroresDe(2))
+        Assert.All(lIds, Sub(i) Assert.Equal(1, Enviado(i)))
     End Sub
 
     <Fact>

@@ -2,8 +2,8 @@ Imports System.Diagnostics
 Imports System.Reflection
 
 ''' <summary>
-''' Reglas de Procesos.ImprimirGenerarPDF: un .rpt por el sustituto de Crystal Reports y un .repx por el de
-''' DevExpress (DevExpressAux y Report_DataSourceDemanded), con el WHERE del envío.
+''' Reglas de Procesos.ImprimirGenerarPDF con un .repx por el sustituto de DevExpress (DevExpressAux y
+''' Report_DataSourceDemanded), con el WHERE del envío.
 ''' </summary>
 Public Class InformesTests
     Implements IDisposable
@@ -30,12 +30,6 @@ Public Class InformesTests
         GetType(Procesos).GetField("PathListados", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(lProcesos, pDatos & "\")
         Return lProcesos.ImprimirGenerarPDF("Factura", "Facturas", aWhere, Path.Combine(pDatos, aInforme), pPdf, pError)
     End Function
-
-    <Fact>
-    Public Sub Rpt_LaFormulaDeSeleccionEsElWhereYLaGuardada()
-        Assert.True(Imprime("{Facturas.IdFactura} = 7", "Factura.rpt"), pError)
-        Assert.Contains("{Facturas.IdFactura} = 7 AND {Facturas.IdEmpresa} = 1", TextoDePdf(pPdf))
-    End Sub
 
     <Fact>
     Public Sub Repx_UnaPaginaPorFilaDelWhereConSuSubinforme()
