@@ -84,13 +84,16 @@ Friend Class DevExpressAux
 
 
                 ' The queries were captured before this swap, which replaces the report's source
-                ' with the shared one. Queries whose name already exists there are skipped, so the
-                ' report's own SQL is kept without duplicates.
+                ' with the shared one. A query whose name already exists there is renamed, and the
+                ' report's DataMember follows it, so the report keeps its own SQL.
                 DevExpress.XtraReports.DataSourceManager.ReplaceDataSource(report, report.DataSource, DameSqlDataSource(sqlDataSourceExistente), True)
                 For Each q In queries
-                    If Not (TryCast(report.DataSource, SqlDataSource)).Queries.ContainsName(q.Name) Then
-                        TryCast(report.DataSource, SqlDataSource).Queries.Add(q)
+                    If (TryCast(report.DataSource, SqlDataSource)).Queries.ContainsName(q.Name) Then
+                        Dim nombre As String = q.Name & "_" & (TryCast(report.DataSource, SqlDataSource)).Queries.Count
+                        If String.Equals(tabla, q.Name, StringComparison.OrdinalIgnoreCase) Then tabla = nombre
+                        q.Name = nombre
                     End If
+                    TryCast(report.DataSource, SqlDataSource).Queries.Add(q)
                 Next
 
                 ' Data is loaded only for preview. When printing, Fill is skipped.

@@ -361,9 +361,9 @@ Partial Public Class Procesos
 
                             If Num_Fac_Envio <> 0 Then
                                 ' iCount runs across all groups and stops this group once it
-                                ' exceeds Num_Fac_Envio. The same test after the group ends the
+                                ' reaches Num_Fac_Envio. The same test after the group ends the
                                 ' outer loop.
-                                If iCount > Num_Fac_Envio Then
+                                If iCount >= Num_Fac_Envio Then
                                     Exit For
                                 End If
                             End If
@@ -677,17 +677,18 @@ Partial Public Class Procesos
                                 End If
 
                                 ' A non-empty list means the attachments were prepared. Clearing
-                                ' it after sending keeps the next document from resending the same
-                                ' files.
+                                ' it and the body after sending keeps the next document from
+                                ' resending the same files and footers.
                                 If Lista_Registros_Individual.Count <> 0 Then
                                     'Se han adjuntado los archivos del envío correcto
                                     Call enviarYaEmail(sTo, sCC, sCCO, TextoAsunto, Mail_TextoEntrada & "<br>" & MailBody & "<br>" & Mail_Firma, _Servidor, _Cuenta, _Contacto, _Password, _TipoSMTP, Lista_Registros_Individual, dr, _pError)
                                     'Se envia el correo y se borra la lista por si es agrupado que no se repitan los mismos archivos
                                     Call Lista_Registros_Individual.Clear()
+                                    MailBody = ""
                                 End If
 
                                 If Num_Fac_Envio <> 0 Then
-                                    If iCount > Num_Fac_Envio Then
+                                    If iCount >= Num_Fac_Envio Then
                                         Exit For
                                     End If
                                 End If
@@ -729,9 +730,9 @@ Partial Public Class Procesos
 
                 End If
 
-                ' Stops processing further groups once the global count has passed Num_Fac_Envio.
+                ' Stops processing further groups once the global count has reached Num_Fac_Envio.
                 If Num_Fac_Envio <> 0 Then
-                    If iCount > Num_Fac_Envio Then
+                    If iCount >= Num_Fac_Envio Then
                         Exit For
                     End If
                 End If

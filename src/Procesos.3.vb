@@ -134,7 +134,7 @@ Partial Public Class Procesos
                                   ByRef aError As String) As Boolean
         Try
 
-            If Not SendMail(lEmail, lCC, lCCO, lTextoCab, lTextoPie, Servidor_Correo, Cuenta_Correo, Usuario_Correo, Contraseña_Correo, TipoSMTP, aRegistros, _pError, Nothing, False) Then
+            If Not SendMail(lEmail, lCC, lCCO, lTextoCab, lTextoPie, Servidor_Correo, Cuenta_Correo, Usuario_Correo, Contraseña_Correo, TipoSMTP, aRegistros, aError, Nothing, False) Then
                 Dim lSql As String = ""
                 For Each l As Registro In aRegistros
                     If l.IdDocumento > 0 AndAlso Not l.EsAdjunto Then
@@ -151,7 +151,7 @@ Partial Public Class Procesos
                     ' Control then jumps to the outer Catch and the remaining registros are
                     ' neither cleaned up nor logged.
                     Dim rFac As DataRow = aRow.Table.Select("IdDoc=" & l.IdDoc)(0)
-                    Gestiona_Error("Impresion_Ahora.enviarYaEmail", "Error enviando mail", True, True, False, rFac, "Error enviando mail", _pError)
+                    Gestiona_Error("Impresion_Ahora.enviarYaEmail", "Error enviando mail", True, True, False, rFac, "Error enviando mail", aError)
                 Next
                 Return False
             Else
@@ -550,6 +550,7 @@ Partial Public Class Procesos
                         SystemStore.SystemStores.EndUpdate()
                     End Try
 
+                    Cert = Nothing
                     For i As Integer = 0 To SystemStore.Count - 1
                         If SystemStore.Certificates(i).SubjectName.CommonName = lSubject AndAlso
                             SystemStore.Certificates(i).ValidTo >= Now() Then
@@ -558,6 +559,9 @@ Partial Public Class Procesos
                             Exit For
                         End If
                     Next
+                    If Cert Is Nothing Then
+                        Throw New Exception("Firma_Documento. No se pudo acceder al certificado de firma (BDD:" & pCn.BasedeDatos & "; IdEmpresa: " & aIdEmpresa & ")")
+                    End If
                     CertStorage.Clear()
                     CertStorage.Add(Cert, True)
                     PublicKeyHandler.CertStorage = CertStorage
@@ -566,6 +570,8 @@ Partial Public Class Procesos
 
                     If Not IsBlank(http_Timestamp.ToString()) Then
                         TSPClient.HashAlgorithm = 28929
+                        ' TSPClient is shared by every call, so the handler is added only once.
+                        RemoveHandler TSPClient.OnTimestampNeeded, AddressOf mandarPeticionTSA
                         AddHandler TSPClient.OnTimestampNeeded, AddressOf mandarPeticionTSA
                         PublicKeyHandler.TSPClient = TSPClient
                     End If
@@ -587,7 +593,7 @@ Partial Public Class Procesos
             Gestiona_Error("Impresion_Ahora._MandaEmail.Firma_Documento", ex, True, False, False, aRow, "Error en proceso firma", aError)
         End Try
 
-        ' The temporary file is copied over the destination and then deleted only on success.
+        ' The temporary file is copied over the destination on success, and deleted either way.
         If lRet Then
             ' Se ha firmado OK.
             Try
@@ -598,6 +604,7 @@ Partial Public Class Procesos
                 Gestiona_Error("Impresion_Ahora._MandaEmail.Firma Documento error", ex, True, False, False, aRow, "Error en proceso firma", aError)
             End Try
         Else
+            If lFichero <> "" Then BorraFichero(lFichero)
             aError = "Error firma"
             Gestiona_Error("Impresion_Ahora._MandaEmail.Firma Documento error", "Error firma", True, False, False, aRow, "Error en proceso firma", aError)
         End If

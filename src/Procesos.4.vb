@@ -122,8 +122,8 @@ Partial Public Class Procesos
 
                 If rOpenReport.RecordSelectionFormula Is Nothing OrElse rOpenReport.RecordSelectionFormula.Trim.Length = 0 Then
                     rOpenReport.RecordSelectionFormula = aWhereInforme
-                Else
-                    rOpenReport.RecordSelectionFormula = aWhereInforme & " AND " & QuitarComentarios(rOpenReport.RecordSelectionFormula, "//")
+                ElseIf Len(Trim(aWhereInforme)) > 0 Then
+                    rOpenReport.RecordSelectionFormula = "(" & aWhereInforme & ") AND (" & QuitarComentarios(rOpenReport.RecordSelectionFormula, "//") & ")"
                 End If
 
                 With rOpenReport.ExportOptions

@@ -64,7 +64,7 @@ Partial Public Class Procesos
                 If MaxErrorAviso = 0 OrElse Contador < MaxErrorAviso Then
 
                     Dim Mensaje As String = "Error gestionando factura electrónica, por favor revise el sistema: " & vbNewLine & err
-                    Mensaje.Replace(vbNewLine, "<BR>")
+                    Mensaje = Mensaje.Replace(vbNewLine, "<BR>")
 
                     SendMail(Mail_Incidencias, "", "", "Error factura electrónica", Mensaje, Servidor_Correo, Cuenta_Correo, Usuario_Correo, Contraseña_Correo, TipoSMTP, Nothing, aDescripError, Nothing, False)
 
@@ -152,7 +152,7 @@ Partial Public Class Procesos
                     If MaxErrorAviso = 0 OrElse Contador < MaxErrorAviso Then
 
                         CuerpoMail = "Error gestionando factura electrónica, por favor revise el sistema: " & vbNewLine & aError
-                        CuerpoMail.Replace(vbNewLine, "<BR>")
+                        CuerpoMail = CuerpoMail.Replace(vbNewLine, "<BR>")
 
                         SendMail(Mail_Incidencias, "", "", "Error factura electrónica", CuerpoMail, Servidor_Correo, Cuenta_Correo, Usuario_Correo, Contraseña_Correo, TipoSMTP, Nothing, Mensaje, Nothing, False)
 
@@ -186,7 +186,7 @@ Partial Public Class Procesos
     ''' The document number is the part of the file name before the first "_". A name without "_"
     ''' makes Left get a negative length, which throws, so the method returns False.
     ''' </summary>
-    Public Function ValidaRutaCompleta(ByVal aFichero As String, ByVal lError As String) As Boolean
+    Public Function ValidaRutaCompleta(ByVal aFichero As String, ByRef lError As String) As Boolean
         'Comprobar si existe la ruta para crearla en caso de que no la haya 
         Dim Path As String = ""
         Dim subcarpeta As String = ""
@@ -390,7 +390,7 @@ Partial Public Class Procesos
             While resultado1.IndexOf(cadenaEliminar) >= 0
                 Dim pos1 = resultado1.IndexOf(cadenaEliminar)
                 If pos1 > 0 Then
-                    versolo = resultado1.Substring(0, (pos1 - 1))
+                    versolo = resultado1.Substring(0, pos1)
                 Else
                     versolo = ""
                 End If

@@ -211,10 +211,10 @@ Partial Public Class Procesos
                 Gestiona_Error(1, "Impresion_Ahora._APIFACe", "Error desbloqueando pendientes", True, False, False, Nothing, "Error gestionando petición a la API", _pError)
             End If
             dtPendientes = pCn.OpenDataTable("SELECT * FROM vFACe_Automaticos", _pError)
-            ' The pending rows are read first and then flagged Enviado = 1, so the loop works from
-            ' the snapshot in dtPendientes. Rows skipped below for a blank email or a wrong type
-            ' are flagged as well.
-            pCn.ExecuteSql("UPDATE FP SET Enviado = 1 FROM FACe_Pendientes FP WHERE EXISTS (SELECT 1 FROM vFACe_Automaticos V WHERE V.IdDoc = FP.IdDoc)", Nothing)
+            ' The pending rows are read first and then those same rows are flagged Enviado = 1, so
+            ' the loop works from the snapshot in dtPendientes. Rows skipped below for a blank
+            ' email or a wrong type are flagged as well.
+            If dtPendientes.Rows.Count > 0 Then pCn.ExecuteSql("UPDATE FP SET Enviado = 1 FROM FACe_Pendientes FP WHERE EXISTS (SELECT 1 FROM vFACe_Automaticos V WHERE V.IdDoc = FP.IdDoc) AND FP.IdDoc IN (" & String.Join(",", dtPendientes.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("IdDoc")))) & ")", Nothing)
 
             For Each dr In dtPendientes.Rows
                 Dim TipoFactura As Integer = dr("Tipo_Factura")

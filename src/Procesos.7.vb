@@ -68,7 +68,7 @@ Partial Public Class Procesos
 				pTokenABH_Einvoicing = Await ObtenerToken(enPointToken, tenantId, clientId, clientSecret, scope)
 				If pTokenABH_Einvoicing IsNot Nothing Then
 					pTokenABH_Einvoicing.fecha_caducidad = Date.Now
-					pTokenABH_Einvoicing.fecha_caducidad = pTokenABH_Einvoicing.fecha_caducidad.AddSeconds((CInt(pTokenABH_Einvoicing.expires_in) - 50) / 60.0)
+					pTokenABH_Einvoicing.fecha_caducidad = pTokenABH_Einvoicing.fecha_caducidad.AddSeconds(CInt(pTokenABH_Einvoicing.expires_in) - 50)
 				Else
 					' Throwing goes to the Catch, which marks the record as Error.
 					Throw New Exception("Error obteniendo el token de autorización. Revise los parámetros de configuración.")

@@ -136,6 +136,7 @@ Partial Public Class Procesos
             Return True
 
         Catch ex As Exception
+            aError = ex.Message
             ' Errors are logged only when running as a service.
             If EsServicio Then Gestiona_Error("Impresion_Ahora.SendTemplateMail2", ex, True, False, False)
             Return False
@@ -178,7 +179,7 @@ Partial Public Class Procesos
 
             If Len(aCC) > 0 Then
                 lCC = aCC.Replace(";", ",").Replace(" ", "")
-                Dim lListaCC As String() = aCC.Split(New String() {",", ";"}, StringSplitOptions.RemoveEmptyEntries)
+                Dim lListaCC As String() = lCC.Split(New String() {",", ";"}, StringSplitOptions.RemoveEmptyEntries)
                 For Each lTo As String In lListaCC
                     If IsValidEmailFormat(lTo) Then
                         MailMessage.Cc.Add(New MailboxAddress(lTo, lTo))
@@ -190,7 +191,7 @@ Partial Public Class Procesos
 
             If Len(aCCO) > 0 Then
                 lCCO = aCCO.Replace(";", ",").Replace(" ", "")
-                Dim lListaCCO As String() = aCCO.Split(New String() {",", ";"}, StringSplitOptions.RemoveEmptyEntries)
+                Dim lListaCCO As String() = lCCO.Split(New String() {",", ";"}, StringSplitOptions.RemoveEmptyEntries)
                 For Each lTo As String In lListaCCO
                     If IsValidEmailFormat(lTo) Then
                         MailMessage.Bcc.Add(New MailboxAddress(lTo, lTo))
@@ -261,10 +262,15 @@ Partial Public Class Procesos
                         Dim lAt As MimeEntity = bodyBuilder.Attachments.Add(System.IO.Path.GetFileName(lRuta), lMemoria, New ContentType("application", "pdf"))
 
                         ' The recipient sees the name from Descrip, without any numeric suffix
-                        ' added above.
-                        If lAt IsNot Nothing Then lAt.ContentDisposition.FileName = System.IO.Path.GetFileName(lRegistro.Descrip)
+                        ' added above. With no Descrip, the document's own file name stays.
+                        If lAt IsNot Nothing AndAlso Not IsBlank(lRegistro.Descrip) Then lAt.ContentDisposition.FileName = System.IO.Path.GetFileName(lRegistro.Descrip)
                     Catch ex As Exception
                         aError = "Añadir archivo adjunto: " & ex.Message
+                        ' The copies already made are deleted here, since this return skips the
+                        ' outer handler.
+                        For Each lFichero As String In lListaFicherosTemporales
+                            BorraFichero(lFichero)
+                        Next
                         'Si no se ha podido generar 1 archivo, abortamos.
                         Return False
                     End Try

@@ -577,7 +577,7 @@ Partial Public Class Procesos
         Catch ex As Exception
             Return False
         Finally
-            RgAnexos.Dispose()
+            If RgAnexos IsNot Nothing Then RgAnexos.Dispose()
         End Try
 
     End Function
@@ -643,7 +643,7 @@ Partial Public Class Procesos
         Catch ex As Exception
             Return False
         Finally
-            RgAnexos.Dispose()
+            If RgAnexos IsNot Nothing Then RgAnexos.Dispose()
         End Try
 
     End Function

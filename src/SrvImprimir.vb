@@ -31,6 +31,7 @@ Public Class SrvImprimir
             Me.Inicializa()
 
             Dim serverThread As Threading.Thread = New Threading.Thread(AddressOf StartNamedPipeServer)
+            serverThread.IsBackground = True
             serverThread.Start()
 
         Catch ex As Exception
@@ -57,7 +58,7 @@ Public Class SrvImprimir
 
                 pPipeServer.WaitForConnection()
                 Using pReader = New StreamReader(pPipeServer)
-                    Dim pRecibido = pReader.ReadLine()
+                    Dim pRecibido = If(pReader.ReadLine(), "")
                     If pRecibido = "SEND" Then
 
                         LogServicio.WriteEntry("Impresion_Ahora.StartNamePipeServer: Recibido SEND, iniciando envío...", EventLogEntryType.Information, LOG_INICIO)
@@ -100,7 +101,7 @@ Public Class SrvImprimir
 
                             Dim pConx As New AhoraConexion(pProcesos.Server, pProcesos.BBDD, pProcesos.User, pProcesos.Password)
                             If Not pConx.Conectar(Me._pError) Then
-                                Exit Sub
+                                Continue While
                             End If
 
                             Dim pServidorCorreo = pConx.DameValorParametro("SERVIDOR_CORREO")
@@ -109,6 +110,7 @@ Public Class SrvImprimir
                             Dim pPasswordCorreo = pConx.DameValorParametro("PASSWORD_CORREO")
                             Dim pTipoSMTP As Integer = Integer.Parse(pConx.DameValorParametro("SMTP_TIPO_CORREO"))
                             pProcesos.SendMail(pAddresTest, "", "", "Prueba Envío desde Ahora ERP", "Este es un mensaje automático generado por el asistente de verificación de conectividad. Puede eliminarlo.", pServidorCorreo, pCuentaCorreo, pUsuarioCorreo, pPasswordCorreo, pTipoSMTP, New List(Of Registro)(), "", pConx, True)
+                            pConx.Desconectar(Me._pError)
 
                         End If
 
@@ -122,6 +124,7 @@ Public Class SrvImprimir
                         LogServicio.WriteEntry("Impresion_Ahora.StartNamePipeServer: Recibido message, modificando frecuencia...", EventLogEntryType.Information, LOG_INICIO)
                         EventLog.WriteEntry("")
 
+                        If Not IsNumeric(pRecibido.Replace("FRECUENCY ", "")) Then Continue While
                         Dim pFrecuencia As Integer = CInt(pRecibido.Replace("FRECUENCY ", "").ToString)
                         My.Settings.Frecuencia = pFrecuencia
                         My.Settings.Save()
@@ -217,7 +220,9 @@ Public Class SrvImprimir
             Dim pFrecuencia As Integer = My.Settings.Frecuencia
 
             Me._timer = Nothing
-            Me._timer = New Threading.Timer(pCallback, Nothing, pFrecuencia, pFrecuencia)
+            ' Frecuencia below 1 creates the timer stopped, so it never fires.
+            Dim pEspera As Integer = If(pFrecuencia < 1, Threading.Timeout.Infinite, pFrecuencia)
+            Me._timer = New Threading.Timer(pCallback, Nothing, pEspera, pEspera)
             If Me._timer IsNot Nothing Then
                 If pFrecuencia < 1 Then
                     Me._timer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
@@ -279,6 +284,8 @@ Public Class SrvImprimir
 
             End If
 
+            pConx.Desconectar(Me._pError)
+
         Catch ex As Exception
             Me.LogServicio.WriteEntry("Impresion_Ahora._ejecutaAccionesFACe:" & ex.Message, EventLogEntryType.Error, LOG_ERROR)
         End Try
@@ -303,6 +310,7 @@ Public Class SrvImprimir
 
             If Not pConx.EjecutaStoredProcedure("pObjetos_Envios_Electronicos_Comprobar", pParametros, Me._pError) Then
                 Me.LogServicio.WriteEntry("Impresion_Ahora._ejecutaAcciones.Error comprobando objetos a enviar: " & Me._pError, EventLogEntryType.Error, LOG_ERROR)
+                pConx.Desconectar(Me._pError)
                 Exit Sub
             End If
 
@@ -322,6 +330,8 @@ Public Class SrvImprimir
 
                 pProcesos = Nothing
             End If
+
+            pConx.Desconectar(Me._pError)
 
         Catch ex As Exception
             Me.LogServicio.WriteEntry("Impresion_Ahora._ejecutaAcciones:" & ex.Message, EventLogEntryType.Error, LOG_ERROR)
@@ -443,7 +453,7 @@ Public Class SrvImprimir
                         .Add("Data Source", My.Settings.Server)
                         .Add("Initial Catalog", My.Settings.BBDD)
                         .Add("User ID", My.Settings.User)
-                        .Add("Password", My.Settings.Password)
+                        .Add("Password", ConviertePswd(My.Settings.Password))
                     End With
 
                     If Not .Location.ToLower.StartsWith("proc") Then
@@ -477,7 +487,7 @@ Public Class SrvImprimir
                                         .Add("Data Source", My.Settings.Server)
                                         .Add("Initial Catalog", My.Settings.BBDD)
                                         .Add("User ID", My.Settings.User)
-                                        .Add("Password", My.Settings.Password)
+                                        .Add("Password", ConviertePswd(My.Settings.Password))
                                     End With
 
                                     If Not .Location.ToLower.StartsWith("proc") Then
@@ -496,8 +506,8 @@ Public Class SrvImprimir
                 pCRReport.RecordSelectionFormula = aWhereInforme
             ElseIf pCRReport.RecordSelectionFormula.StartsWith("//") Then
                 pCRReport.RecordSelectionFormula = aWhereInforme
-            Else
-                pCRReport.RecordSelectionFormula += " AND " & aWhereInforme
+            ElseIf Len(Trim(aWhereInforme)) > 0 Then
+                pCRReport.RecordSelectionFormula = "(" & pCRReport.RecordSelectionFormula & ") AND (" & aWhereInforme & ")"
             End If
 
             pCRReport.SelectPrinter("", aImpresora, "")
@@ -526,7 +536,7 @@ Public Class SrvImprimir
     Private Sub CreaEventLog()
         Try
             Dim eventLogsName As String = ""
-            Dim item = ConfigurationManager.AppSettings("ServiceName")
+            Dim item = If(ConfigurationManager.AppSettings("ServiceName"), "")
 
             Dim hashCode = String.Format("{0:X}", item.GetHashCode())
             If item = "" Then
@@ -549,7 +559,7 @@ Public Class SrvImprimir
             Dim filePath As String = "Log.txt"
             Dim fileExists As Boolean = File.Exists(filePath)
 
-            Using sw As StreamWriter = New StreamWriter(File.Open(filePath, FileMode.OpenOrCreate))
+            Using sw As StreamWriter = New StreamWriter(File.Open(filePath, FileMode.Append))
                 sw.WriteLine(Date.Now & ex.Message)
             End Using
 

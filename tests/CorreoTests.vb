@@ -129,7 +129,7 @@ Public Class CorreoTests
         Assert.Equal("Su documento", lCorreo.Subject)
         Dim lPdf As MimePart = Assert.Single(lCorreo.Attachments.OfType(Of MimePart))
         Assert.Equal("Documento 1.pdf", lPdf.FileName)
-        Assert.Contains("{Facturas.IdDoc} = 1 AND {Facturas.IdEmpresa} = 1", TextoAdjunto(lPdf))
+        Assert.Contains("({Facturas.IdDoc} = 1) AND ({Facturas.IdEmpresa} = 1 OR {Facturas.Pago})", TextoAdjunto(lPdf))
         ' La copia .eml, junto al documento que registró pGenerar_Documento_Mail
         Assert.Equal("Documento 1.pdf", MimeMessage.Load(Path.Combine(pFicheros, "00", "00", "00", "00", "1_Documento 1.eml")).Attachments.Single().ContentDisposition.FileName)
         Assert.Equal(1, Enviado(lId))
@@ -148,6 +148,33 @@ Public Class CorreoTests
         Assert.Equal("Documento 1.pdf,Documento 2.pdf", lAdjuntos("a@ejemplo.es"))
         Assert.Equal("Documento 3.pdf", lAdjuntos("b@ejemplo.es"))
         Assert.All(lIds, Sub(i) Assert.Equal(1, Enviado(i)))
+    End Sub
+
+    <Fact>
+    Public Sub SinAgrupar_CadaCorreoLlevaSoloElPieDeSuDocumento()
+        Pendiente("Albaranes", 1, "a@ejemplo.es")
+        Cambia(Pendiente("Albaranes", 2, "b@ejemplo.es"), "TextoPie", "Segundo pie.")
+
+        Assert.True(MandaEmail())
+
+        Dim lCuerpos = pSmtp.Recibidos().ToDictionary(Function(c) c.To.Mailboxes.Single().Address, Function(c) c.HtmlBody)
+        Assert.Equal(2, lCuerpos.Count)
+        Assert.DoesNotContain("Segundo pie.", lCuerpos("a@ejemplo.es"))
+        Assert.DoesNotContain("Le adjuntamos el documento.", lCuerpos("b@ejemplo.es"))
+    End Sub
+
+    <Fact>
+    Public Sub SendMail_CopiasSeparadasConEspaciosYAdjuntoSinDescripcionConSuNombre()
+        Dim lPdf As String = Path.Combine(pFicheros, "1_Albaran.pdf")
+        File.WriteAllText(lPdf, "%PDF-1.4")
+        Dim lError As String = ""
+
+        Assert.True(New Procesos().SendMail("cliente@ejemplo.es", "c1@ejemplo.es, c2@ejemplo.es", "o1@ejemplo.es, o2@ejemplo.es", "Asunto", "Cuerpo", "127.0.0.1:" & pSmtp.Puerto,
+                                            "empresa@ejemplo.es", "", "", 0, New List(Of Registro) From {New Registro With {.FicheroDocumento = lPdf}}, lError), lError)
+
+        Dim lCorreo As MimeMessage = Assert.Single(pSmtp.Recibidos())
+        Assert.Equal({"c1@ejemplo.es", "c2@ejemplo.es"}, lCorreo.Cc.Mailboxes.Select(Function(m) m.Address))
+        Assert.Equal("1_Albaran.pdf", lCorreo.Attachments.Single().ContentDisposition.FileName)
     End Sub
 
     <Fact>

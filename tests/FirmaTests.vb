@@ -5,6 +5,7 @@ Imports System.Security.Cryptography.X509Certificates
 Imports Org.BouncyCastle.Crypto
 Imports Org.BouncyCastle.Crypto.Operators
 Imports Org.BouncyCastle.Security
+Imports Org.BouncyCastle.Tsp
 Imports Org.BouncyCastle.X509
 
 ''' <summary>
@@ -21,6 +22,7 @@ Public Class FirmaTests
     Private ReadOnly pContenedores As New List(Of String)
     Private ReadOnly pInicio As DateTime = DateTime.Now.AddSeconds(-1)
     Private pError As String = ""
+    Private pTsa As HttpListener
 
     Public Sub New()
         Entorno.Limpiar()
@@ -46,6 +48,7 @@ Public Class FirmaTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If pTsa IsNot Nothing Then pTsa.Close()
         Using lAlmacen As New X509Store(StoreName.My, StoreLocation.CurrentUser)
             lAlmacen.Open(OpenFlags.ReadWrite)
             pCertificados.ForEach(Sub(c) lAlmacen.Remove(c))
@@ -138,6 +141,44 @@ Public Class FirmaTests
                         End Function)
     End Function
 
+    ' TSA en 127.0.0.1 que sella con su propio certificado cada petición, y la anota en aPeticiones
+    Private Function Tsa(aPeticiones As List(Of Byte())) As String
+        Dim lClaves As AsymmetricCipherKeyPair
+        Using lClave As New RSACryptoServiceProvider(2048)
+            lClaves = DotNetUtilities.GetRsaKeyPair(lClave)
+        End Using
+        Dim lDatos As New X509V3CertificateGenerator()
+        Dim lNombre As New Org.BouncyCastle.Asn1.X509.X509Name("CN=TSA " & pNombre)
+        lDatos.SetSerialNumber(Org.BouncyCastle.Math.BigInteger.One)
+        lDatos.SetIssuerDN(lNombre) : lDatos.SetSubjectDN(lNombre)
+        lDatos.SetNotBefore(Now.AddDays(-1)) : lDatos.SetNotAfter(Now.AddDays(1))
+        lDatos.SetPublicKey(lClaves.Public)
+        lDatos.AddExtension(Org.BouncyCastle.Asn1.X509.X509Extensions.ExtendedKeyUsage, True,
+                            New Org.BouncyCastle.Asn1.X509.ExtendedKeyUsage(Org.BouncyCastle.Asn1.X509.KeyPurposeID.id_kp_timeStamping))
+        Dim lCertificado As Org.BouncyCastle.X509.X509Certificate = lDatos.Generate(New Asn1SignatureFactory("SHA256WithRSA", lClaves.Private))
+        Dim lSellador As New TimeStampTokenGenerator(lClaves.Private, lCertificado, TspAlgorithms.Sha256, "1.2.3.4")
+        lSellador.SetCertificates(Org.BouncyCastle.Utilities.Collections.CollectionUtilities.CreateStore({lCertificado}))
+
+        Dim lUrl As String = "http://127.0.0.1:" & Entorno.PuertoLibre() & "/"
+        pTsa = New HttpListener
+        pTsa.Prefixes.Add(lUrl)
+        pTsa.Start()
+        Task.Run(Sub()
+                     Do
+                         Dim lContexto As HttpListenerContext = pTsa.GetContext()
+                         Dim lCuerpo As New MemoryStream()
+                         lContexto.Request.InputStream.CopyTo(lCuerpo)
+                         aPeticiones.Add(lCuerpo.ToArray())
+                         Dim lSello As Byte() = New TimeStampResponseGenerator(lSellador, TspAlgorithms.Allowed).
+                             Generate(New TimeStampRequest(lCuerpo.ToArray()), Org.BouncyCastle.Math.BigInteger.ValueOf(aPeticiones.Count), DateTime.UtcNow).GetEncoded()
+                         lContexto.Response.ContentLength64 = lSello.Length
+                         lContexto.Response.OutputStream.Write(lSello, 0, lSello.Length)
+                         lContexto.Response.Close()
+                     Loop
+                 End Sub)
+        Return lUrl
+    End Function
+
     <Fact>
     Public Sub FirmaXML_FirmaXAdESQueXmlsec1AceptaYBorraLaFacturaSinFirma()
         Dim lPem As String = Path.Combine(pCarpeta, "certificado.pem")
@@ -172,6 +213,23 @@ Public Class FirmaTests
         Assert.Contains("Signer Certificate Common Name: " & pNombre, lInforme)
         Assert.Contains("Total document signed", lInforme)
         Assert.Contains("Signature Validation: Signature is Valid.", lInforme)
+        ' Otra empresa, sin su certificado en el almacén, no firma con el de la anterior
+        Entorno.Ejecutar("UPDATE Empresas SET Certificado = 'Otra empresa'")
+        Assert.False(pProcesos.Firma_Documento(1, lOrigen, Path.Combine(pCarpeta, "F0002.PDF"), Nothing, pError))
+        Assert.False(File.Exists(Path.Combine(pCarpeta, "F0002.PDF")))
+    End Sub
+
+    <Fact>
+    Public Sub Firma_Documento_PideUnSelloDeTiempoPorFirma()
+        Certificado(Now.AddYears(1))
+        Dim lPeticiones As New List(Of Byte())
+        Campo("http_Timestamp", Tsa(lPeticiones))
+
+        For i As Integer = 1 To 2
+            Assert.True(pProcesos.Firma_Documento(1, Pdf(), Path.Combine(pCarpeta, i & ".PDF"), Nothing, pError), pError)
+        Next
+
+        Assert.Equal(2, lPeticiones.Count)
     End Sub
 
     <Fact>
@@ -193,7 +251,7 @@ Public Class FirmaTests
         Assert.StartsWith("FirmaXML.FirmaXML. No se pudo acceder al certificado de firma", pError)
         Assert.True(File.Exists(lXml))
         Assert.False(pProcesos.Firma_Documento(1, Pdf(), Path.Combine(pCarpeta, "F0001.PDF"), Nothing, pError))
-        Assert.Contains("No hay certificado con clave privada para firmar", Entorno.Registro(pInicio))
+        Assert.Contains("Firma_Documento. No se pudo acceder al certificado de firma", Entorno.Registro(pInicio))
         Assert.False(File.Exists(Path.Combine(pCarpeta, "F0001.PDF")))
     End Sub
 

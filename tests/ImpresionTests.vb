@@ -48,13 +48,17 @@ Public Class ImpresionTests
     Public Sub Ciclo_ImprimeLasCopiasEnSuImpresoraYEjecutaLaPostEjecucion()
         Encola(901, "Factura.rpt", "Oficina", "UPDATE Ahora_Servicio_Impresion SET Prioridad = 5 WHERE IdListado = 901",
                "SELECT COUNT(1) FROM Ahora_Servicio_Impresion WHERE Prioridad = 5")
+        Encola(906, "Factura.rpt", "Almacen", Nothing, "SELECT 1")
+        Entorno.Ejecutar("UPDATE Ahora_Servicio_Impresion SET cWhere = '' WHERE IdListado = 906")
 
         EjecutaCiclo()
 
         Dim lPdfs As String() = Impresos("Oficina")
         Assert.Equal(2, lPdfs.Length)
-        Assert.Contains("{Facturas.IdEmpresa} = 1 AND {Facturas.IdFactura} = 901", TextoDePdf(lPdfs(0)))
+        Assert.Contains("({Facturas.IdEmpresa} = 1 OR {Facturas.Pago}) AND ({Facturas.IdFactura} = 901)", TextoDePdf(lPdfs(0)))
         Assert.Equal(0, Activo(901))
+        ' Sin cWhere queda la fórmula guardada, sin un AND colgando
+        Assert.Contains("seleccion: {Facturas.IdEmpresa} = 1 OR {Facturas.Pago}" & vbLf, TextoDePdf(Impresos("Almacen")(0)))
     End Sub
 
     <Fact>

@@ -3,7 +3,7 @@ Imports System.Reflection
 
 ''' <summary>
 ''' Reglas de Procesos.ImprimirGenerarPDF con un .repx por el sustituto de DevExpress (DevExpressAux y
-''' Report_DataSourceDemanded), con el WHERE del envío.
+''' Report_DataSourceDemanded) y con un .rpt por el de Crystal, con el WHERE del envío.
 ''' </summary>
 Public Class InformesTests
     Implements IDisposable
@@ -40,7 +40,19 @@ Public Class InformesTests
         Dim lPaginas As String() = TextoDePdf(pPdf).Split(ChrW(12))
         Assert.Equal(3, lPaginas.Length)  ' dos páginas y lo que sigue al último salto
         Assert.Contains("impresora: A", lPaginas(1))
-        Assert.Contains("Informe: Copias.repx", lPaginas(1))  ' el subinforme, con las filas de más de una copia
+        ' el subinforme, con su propia consulta aunque se llame como la del principal: sólo la fila de más de una copia
+        Assert.Equal(1, lPaginas(1).Split({"Informe: Copias.repx"}, StringSplitOptions.None).Length - 1)
+    End Sub
+
+    <Fact>
+    Public Sub Rpt_LaFormulaGuardadaSinComentariosVaEntreParentesisTrasElWhere()
+        Dim lRpt As String = Path.ChangeExtension(pPdf, "rpt")
+        File.WriteAllText(lRpt, "[Informe]" & vbCrLf & "Formula={Facturas.IdEmpresa} = 1 OR {Facturas.Pago}//empresas")
+
+        Assert.True(Imprime("{Facturas.IdDoc} = 1", lRpt), pError)
+
+        File.Delete(lRpt)
+        Assert.Contains("({Facturas.IdDoc} = 1) AND ({Facturas.IdEmpresa} = 1 OR {Facturas.Pago})" & vbLf, TextoDePdf(pPdf))
     End Sub
 
     <Fact>

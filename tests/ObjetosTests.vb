@@ -52,7 +52,7 @@ Public Class ObjetosTests
         Dim lCorreo As MimeMessage = Assert.Single(pSmtp.Recibidos())
         Assert.Equal("comercial@ejemplo.es", lCorreo.From.Mailboxes.Single().Address)
         Assert.Equal("cliente@ejemplo.es", lCorreo.To.Mailboxes.Single().Address)
-        Assert.Contains("{Partes.IdDoc} = 1 AND {Facturas.IdEmpresa} = 1", TextoAdjunto(Assert.Single(lCorreo.Attachments.OfType(Of MimePart))))
+        Assert.Contains("({Partes.IdDoc} = 1) AND ({Facturas.IdEmpresa} = 1 OR {Facturas.Pago})", TextoAdjunto(Assert.Single(lCorreo.Attachments.OfType(Of MimePart))))
         Assert.True(File.Exists(Path.Combine(pFicheros, "00", "00", "00", "00", "1_Documento 1.eml")))
         Assert.Equal(1, Enviado(lId))
         Assert.Equal(0, ErroresDeDescifrado())
