@@ -1,6 +1,6 @@
 ' Sustituto de SecureBlackbox: espacios de nombres SBUtils (licencia y cadenas de bytes), SBEncoding (base64),
 ' SBRandom (números aleatorios), y el delegado del sello de tiempo, en SBUtils porque es el espacio de SecureBlackbox
-' que importa Procesos.3.vb, donde se declara su evento. Sólo lo que llama el programa.
+' que importa Procesos.Firma.vb, donde se declara su evento. Sólo lo que llama el programa.
 Imports System.IO
 Imports System.Security.Cryptography
 
