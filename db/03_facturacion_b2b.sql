@@ -1,5 +1,5 @@
 -- Objetos del ERP para la facturación electrónica B2B (Procesos._APIFACe, Peticion_APIFACeAsync).
--- IdEstado lleva los valores de General.Enumerados.Estado_B2B: 0 Pendiente, 1 Yendo, 2 ULBL_Ab,
+-- IdEstado lleva los valores de General.Enumerados.Estado_B2B: 0 Pendiente, 1 Yendo, 2 Pendiente_Adjuntos,
 -- 3 Consultando_Estado, 4 Enviado, 5 Obteniendo_Factura, 6 Error, 7 Cambiando_Estado,
 -- 8 Getting_Data, 9 estado final en la plataforma, 10 Pase_Estado, 11 Enviando_GestionDocumental,
 -- 12 Error_Consulta. Los estados 1, 3, 5, 7 y 11 bloquean la fila mientras se trata. Las columnas
@@ -94,7 +94,7 @@ CREATE VIEW vFACe_Datos AS
                   WHERE A.IdAplicacion = 'ABHEinvoicing' AND A.IdEmpresa IN (-1, P.IdEmpresa)
                   ORDER BY A.IdEmpresa DESC LIMIT 1) I ON true;
 
--- Filas en un estado que trata el envío (Pendiente, ULBL_Ab, Enviado, Error).
+-- Filas en un estado que trata el envío (Pendiente, Pendiente_Adjuntos, Enviado, Error).
 CREATE VIEW vFACe_Pendientes AS
     SELECT * FROM FACe_Pendientes WHERE IdEstado IN (0, 2, 4, 6);
 

@@ -31,7 +31,7 @@ Namespace Impresion_Ahora
             Public NotInheritable Class Estado_B2B
                 Public Const Pendiente As Integer = 0
                 Public Const Yendo As Integer = 1
-                Public Const ULBL_Ab As Integer = 2
+                Public Const Pendiente_Adjuntos As Integer = 2
                 Public Const Consultando_Estado As Integer = 3
                 Public Const Enviado As Integer = 4
                 Public Const Obteniendo_Factura As Integer = 5

@@ -32,7 +32,7 @@ Partial Public Class Procesos
 		' Parameters are placed from index 1, so index 0 of this array is never set.
 		Dim paramSal(7) As SqlParameter
 		Dim numeroFacturaAPI As String = ""
-		Dim LPN As String = ""
+		Dim listado As String = ""
 		Dim ficheroFacturaFirmado As String = ""
 		Dim ficheroAPI As String = "Fichero API"
 		Dim ficheroAdjuntosZip As String = ""
@@ -57,18 +57,16 @@ Partial Public Class Procesos
 			Dim scope As String = IsNull(aRow("Scope"), "")
 			Dim tenantId As String = IsNull(aRow("TenantId"), "")
 			Dim endPointEntorno As String = IsNull(aRow("EndPointEntorno"), "")
-			Dim enPointToken As String = IsNull(aRow("EndPointLogin"), "")
+			Dim endPointToken As String = IsNull(aRow("EndPointLogin"), "")
 
-			Dim client As HttpClient = New HttpClient()
 
 			' The token lives in a field shared across calls. It is requested again only when it
 			' is missing, has an empty access_token, or fecha_caducidad has passed.
 			If IsNothing(pTokenABH_Einvoicing) OrElse IsBlank(pTokenABH_Einvoicing.access_token) OrElse pTokenABH_Einvoicing.fecha_caducidad < Now Then
-				Dim oToken As RespuestaLogin = pTokenABH_Einvoicing
-				pTokenABH_Einvoicing = Await ObtenerToken(enPointToken, tenantId, clientId, clientSecret, scope)
+				pTokenABH_Einvoicing = Await ObtenerToken(endPointToken, tenantId, clientId, clientSecret, scope)
 				If pTokenABH_Einvoicing IsNot Nothing Then
 					pTokenABH_Einvoicing.fecha_caducidad = Date.Now
-					pTokenABH_Einvoicing.fecha_caducidad = pTokenABH_Einvoicing.fecha_caducidad.AddSeconds(CInt(pTokenABH_Einvoicing.expires_in) - 50)
+					pTokenABH_Einvoicing.fecha_caducidad = pTokenABH_Einvoicing.fecha_caducidad.AddSeconds(pTokenABH_Einvoicing.expires_in - 50)
 				Else
 					' Throwing goes to the Catch, which marks the record as Error.
 					Throw New Exception("Error obteniendo el token de autorización. Revise los parámetros de configuración.")
@@ -84,7 +82,7 @@ Partial Public Class Procesos
 			If Not endPointEntorno.EndsWith("/") Then endPointEntorno &= "/"
 
 			' Each call moves the record one step through the states: Pendiente creates the
-			' invoice, ULBL_Ab attaches files, Enviado checks the total, Error re-queries the
+			' invoice, Pendiente_Adjuntos attaches files, Enviado checks the total, Error re-queries the
 			' platform, and Pase_Estado or Getting_Data read the platform state. Any other
 			' IdEstado leaves Status empty, so nothing is written.
 			Select Case IdEstado
@@ -115,7 +113,7 @@ Partial Public Class Procesos
 					If Not pCn.EjecutaStoredProcedure("pFACe_APIestableceFactura_JSON", paramSal, infoFactura) Then
 						Status = String.Format(sqlUpdate, Estado_B2B.Error, IdDoc)
 						mensErrorBBDD = infoFactura.Replace(vbCrLf, ". ")
-						Gestiona_Error(1, "Impresion_Ahora._APIFACe.Peticion_APIFACeAsync", "Error generando JSON", True, False, False, aRow, "Error generando JSON", mensErrorBBDD.ToString)
+						Gestiona_Error(1, "Impresion_Ahora._APIFACe.Peticion_APIFACeAsync", "Error generando JSON", True, False, False, aRow, "Error generando JSON", mensErrorBBDD)
 					Else
 						' The output parameters are read only after the procedure has succeeded.
 						jsonBodyFactura = paramSal(4).Value.ToString()
@@ -131,7 +129,7 @@ Partial Public Class Procesos
 							' Tabs and CRLF pairs are removed everywhere in the JSON, including
 							' inside string values.
 							Using contenidoJson As StringContent = New StringContent(jsonBodyFactura.Replace(vbTab, String.Empty).Replace(vbCrLf, String.Empty), Encoding.UTF8)
-								contenidoJson.Headers.ContentType = New Headers.MediaTypeHeaderValue(TipoEncabezado.JSON.ToString())
+								contenidoJson.Headers.ContentType = New Headers.MediaTypeHeaderValue(TipoEncabezado.JSON)
 								urlParameters = endPointEntorno & tenantId & "/api/v1/Einvoicing/CreateInvoice"
 
 								'Ejecutamos la petición de creación y envío
@@ -144,12 +142,12 @@ Partial Public Class Procesos
 									Dim statusCode As Int32 = httpResponse.StatusCode
 
 									' Any 2xx counts as created. When a PDF or documents must be
-									' attached, the record stops at ULBL_Ab so the next call
+									' attached, the record stops at Pendiente_Adjuntos so the next call
 									' uploads them. Otherwise it goes straight to Enviado.
 									If statusCode >= 200 AndAlso statusCode <= 299 Then
 										If AdjuntarFicheroFactura Or AdjuntarDocumentacion Then
-											Status = String.Format(sqlUpdate, Estado_B2B.ULBL_Ab, IdDoc)
-											ErrorAdicional = "El registro pasa a estado " & Estado_B2B.ULBL_Ab
+											Status = String.Format(sqlUpdate, Estado_B2B.Pendiente_Adjuntos, IdDoc)
+											ErrorAdicional = "El registro pasa a estado " & Estado_B2B.Pendiente_Adjuntos
 										Else
 											Status = String.Format(sqlUpdate, Estado_B2B.Enviado, IdDoc)
 											ErrorAdicional = "El registro pasa a estado " & Estado_B2B.Enviado
@@ -158,7 +156,7 @@ Partial Public Class Procesos
 
 									Else
 										' Código de estado fuera del rango 2xx
-										If httpResponse.StatusCode = 404 Then
+										If httpResponse.StatusCode = HttpStatusCode.NotFound Then
 											' A 404 puts the record back to Pendiente, so the next
 											' run tries again instead of marking it Error.
 											Status = String.Format(sqlUpdate, Estado_B2B.Pendiente, IdDoc)
@@ -177,7 +175,7 @@ Partial Public Class Procesos
 						End Using
 					End If 'Fin generando JSON
 
-				Case Estado_B2B.ULBL_Ab
+				Case Estado_B2B.Pendiente_Adjuntos
 					'--------------------------------------------------------
 					'----------------- DOCUMENTO ENVIADO --------------------
 					'--------------------------------------------------------
@@ -205,11 +203,11 @@ Partial Public Class Procesos
 								Dim información As String = Await httpResponse.Content.ReadAsStringAsync()
 
 								Dim factura As DatosFacturaAPI = JsonConvert.DeserializeObject(Of DatosFacturaAPI)(información)
-								LPN = aRow("Listado").ToString
+								listado = aRow("Listado").ToString
 
 								'si se ha marcado la casilla "Adjuntar fichero factura" procedemos a generar la Factura directamente
-								If (AdjuntarFicheroFactura AndAlso LPN.Length > 0) And CInt(aRow("IdEstado")) = Estado_B2B.ULBL_Ab Then
-									Dim sqlListado As String = "SELECT Fichero FROM CEESI_Listados WHERE Listado=" & SQLString(LPN)
+								If (AdjuntarFicheroFactura AndAlso listado.Length > 0) And CInt(aRow("IdEstado")) = Estado_B2B.Pendiente_Adjuntos Then
+									Dim sqlListado As String = "SELECT Fichero FROM CEESI_Listados WHERE Listado=" & SQLString(listado)
 									Dim pathFactura As String = pCn.DameValorCampo(sqlListado, "").ToString
 
 									' Strip a leading backslash and join to PATHLISTADOS with
@@ -290,7 +288,7 @@ Partial Public Class Procesos
 										'--------------------------------------------------------------------
 										' Preparamos y enviamos el fichero cargado desde disco
 										Dim fileContent As ByteArrayContent = New ByteArrayContent(IO.File.ReadAllBytes(ficheroAdjuntosZip))
-										fileContent.Headers.ContentType = Headers.MediaTypeHeaderValue.Parse(TipoEncabezado.Fichero.ToString())
+										fileContent.Headers.ContentType = Headers.MediaTypeHeaderValue.Parse(TipoEncabezado.Fichero)
 
 										' A fresh GUID is used as the multipart boundary for each
 										' upload.
@@ -376,7 +374,7 @@ Partial Public Class Procesos
 								Else
 									Status = String.Format(sqlUpdate, Estado_B2B.Error, IdDoc)
 									infoFactura = "El importe en la API (" & factura.Invoices(0).Total.ToString & ") es distinto al importe en el ERP (" & importeFactura.ToString & ")"
-									Gestiona_Error(1, "Impresion_Ahora._APIFACe.Peticion_APIFACeAsync", "Error NO COINCIDEN IMPORTES", True, False, False, aRow, "Error NO COINCIDEN IMPORTES", infoFactura.ToString)
+									Gestiona_Error(1, "Impresion_Ahora._APIFACe.Peticion_APIFACeAsync", "Error NO COINCIDEN IMPORTES", True, False, False, aRow, "Error NO COINCIDEN IMPORTES", infoFactura)
 								End If
 
 							Else
@@ -388,7 +386,7 @@ Partial Public Class Procesos
 
 				' Error records are retried automatically. If the platform has no invoice, the
 				' record goes back to Pendiente to be created again. If it has one, the record
-				' resumes at ULBL_Ab or Enviado according to the attachment flags.
+				' resumes at Pendiente_Adjuntos or Enviado according to the attachment flags.
 				Case Estado_B2B.Error
 					'--------------------------------------------------------
 					'------------------ CAMBIANDO ESTADO -------------------
@@ -422,8 +420,8 @@ Partial Public Class Procesos
 									ErrorAdicional = "El registro pasa a estado " & Estado_B2B.Pendiente
 								Else
 									If AdjuntarFicheroFactura Or AdjuntarDocumentacion Then
-										Status = String.Format(sqlUpdate, Estado_B2B.ULBL_Ab, IdDoc)
-										ErrorAdicional = "El registro pasa a estado " & Estado_B2B.ULBL_Ab
+										Status = String.Format(sqlUpdate, Estado_B2B.Pendiente_Adjuntos, IdDoc)
+										ErrorAdicional = "El registro pasa a estado " & Estado_B2B.Pendiente_Adjuntos
 									Else
 										Status = String.Format(sqlUpdate, Estado_B2B.Enviado, IdDoc)
 										ErrorAdicional = "El registro pasa a estado " & Estado_B2B.Enviado
@@ -434,7 +432,7 @@ Partial Public Class Procesos
 
 							Else
 								' Estado de la repuesta diferente de 200
-								If httpResponse.StatusCode = 404 Then
+								If httpResponse.StatusCode = HttpStatusCode.NotFound Then
 									Status = String.Format(sqlUpdate, Estado_B2B.Pendiente, IdDoc)
 									codigoHttpResponse = "Error 404 - url no encontrada. Revise que el campo FACe_API_Valores.EmpresaAPI es correcto y el valor del parámetro 'FACe_URLAPI'"
 								Else
@@ -501,7 +499,7 @@ Partial Public Class Procesos
 										' so the next run repeats the state query.
 										Status = String.Format(sqlUpdateFacturasAPI, Estado_B2B.Pase_Estado, IdDoc)
 										mensErrorBBDD = infoFactura
-										Gestiona_Error(2, "Impresion_Ahora._APIFACe.Peticion_APIFACeAsync", "Error consultando estado ", True, False, False, aRow, "Error consultando estado ", mensErrorBBDD.ToString)
+										Gestiona_Error(2, "Impresion_Ahora._APIFACe.Peticion_APIFACeAsync", "Error consultando estado ", True, False, False, aRow, "Error consultando estado ", mensErrorBBDD)
 									Else
 										' This template replaces sqlUpdateFacturasAPI for the rest
 										' of the call, including the Catch. The final IdEstado is

@@ -464,11 +464,11 @@ Partial Public Class Procesos
         Try
             ' The lookahead allows 1 to 64 characters before the "@", and the domain needs at
             ' least one dot. A Static local is built once per instance and reused across calls.
-            Static _regex_Renamed As New Regex("^(?=.{1,64}@)[\p{L}0-9.!#$%&'*+/=?^_`{|}~-]+@([\p{L}0-9-]+\.)+[\p{L}0-9-]+$", RegexOptions.IgnoreCase)
+            Static _regex As New Regex("^(?=.{1,64}@)[\p{L}0-9.!#$%&'*+/=?^_`{|}~-]+@([\p{L}0-9-]+\.)+[\p{L}0-9-]+$", RegexOptions.IgnoreCase)
 
             ' Surrounding blanks are trimmed before matching. A Nothing address throws, and the
             ' Catch turns that into False.
-            Return _regex_Renamed.IsMatch(lEmail.Trim())
+            Return _regex.IsMatch(lEmail.Trim())
         Catch
             Return False
         End Try

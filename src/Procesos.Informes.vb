@@ -327,34 +327,34 @@ Partial Public Class Procesos
     End Sub
     Private Sub GuardaError(ByVal aRow As DataRow, aIdError As String, ByVal aDescripError As String)
         Try
-            Dim Siexiste As String = ""
+            Dim sql As String = ""
             If aRow IsNot Nothing Then
 
-                Siexiste = "SELECT ISNULL(Count(1),0) FROM Envios_Mail_Pendientes_Errores WHERE Objeto = " & SharedUtils.SQLString(aRow("Objeto")) & " AND IdDocObjeto = " & CStr(aRow("IdDocObjeto")) & " AND IdEmpresa = " & CStr(aRow("IdEmpresa")) &
+                sql = "SELECT ISNULL(Count(1),0) FROM Envios_Mail_Pendientes_Errores WHERE Objeto = " & SharedUtils.SQLString(aRow("Objeto")) & " AND IdDocObjeto = " & CStr(aRow("IdDocObjeto")) & " AND IdEmpresa = " & CStr(aRow("IdEmpresa")) &
                 " AND IdDelegacion = " & CStr(aRow("IdDelegacion")) & " AND TipoDocumento = " & CStr(aRow("Tipo_Factura")) & " AND TipoEnvio = " & CStr(aRow("Tipo_Envio")) & " AND IdError = " & SQLString(aIdError)
-                If CInt(pCn.DameValorCampo(Siexiste, "")) = 0 Then
-                    Siexiste = "INSERT INTO Envios_Mail_Pendientes_Errores(Objeto, IdDocObjeto, IdEmpresa,IdDelegacion,TipoDocumento,TipoEnvio, IdError, Descrip, Numero, Fecha_Hora) "
-                    Siexiste = Siexiste & "SELECT " & SharedUtils.SQLString(aRow("Objeto")) & ", " & CStr(aRow("IdDocObjeto")) & ", " & CStr(aRow("IdEmpresa")) & "," & CStr(aRow("IdDelegacion")) & "," & CStr(aRow("Tipo_Factura")) & "," & CStr(aRow("Tipo_Envio")) & "," & SQLString(aIdError) & "," & SQLString(aDescripError) & ", 1, GETDATE()"
+                If CInt(pCn.DameValorCampo(sql, "")) = 0 Then
+                    sql = "INSERT INTO Envios_Mail_Pendientes_Errores(Objeto, IdDocObjeto, IdEmpresa,IdDelegacion,TipoDocumento,TipoEnvio, IdError, Descrip, Numero, Fecha_Hora) "
+                    sql = sql & "SELECT " & SharedUtils.SQLString(aRow("Objeto")) & ", " & CStr(aRow("IdDocObjeto")) & ", " & CStr(aRow("IdEmpresa")) & "," & CStr(aRow("IdDelegacion")) & "," & CStr(aRow("Tipo_Factura")) & "," & CStr(aRow("Tipo_Envio")) & "," & SQLString(aIdError) & "," & SQLString(aDescripError) & ", 1, GETDATE()"
 
-                    pCn.ExecuteSql(Siexiste)
+                    pCn.ExecuteSql(sql)
                 Else
-                    Siexiste = "UPDATE Envios_Mail_Pendientes_Errores SET Numero = Numero + 1, Fecha_Hora=GETDATE(), Descrip = " & SQLString(aDescripError) & " WHERE Objeto =" & SharedUtils.SQLString(aRow("Objeto")) & " AND IdDocObjeto = " & CStr(aRow("IdDocObjeto")) & " AND IdEmpresa = " & CStr(aRow("IdEmpresa")) &
+                    sql = "UPDATE Envios_Mail_Pendientes_Errores SET Numero = Numero + 1, Fecha_Hora=GETDATE(), Descrip = " & SQLString(aDescripError) & " WHERE Objeto =" & SharedUtils.SQLString(aRow("Objeto")) & " AND IdDocObjeto = " & CStr(aRow("IdDocObjeto")) & " AND IdEmpresa = " & CStr(aRow("IdEmpresa")) &
                 " AND IdDelegacion = " & CStr(aRow("IdDelegacion")) & " AND TipoDocumento = " & CStr(aRow("Tipo_Factura")) & " AND TipoEnvio = " & CStr(aRow("Tipo_Envio")) & " AND IdError = " & SQLString(aIdError)
-                    pCn.ExecuteSql(Siexiste)
+                    pCn.ExecuteSql(sql)
                 End If
             Else
-                Siexiste = "SELECT ISNULL(Count(1),0) FROM Envios_Mail_Errores_Configuracion WHERE Objeto ='Configuración' AND IdEmpresa = " & My.Settings.IdEmpresa & " AND IdDelegacion = " & My.Settings.IdDelegacion &
+                sql = "SELECT ISNULL(Count(1),0) FROM Envios_Mail_Errores_Configuracion WHERE Objeto ='Configuración' AND IdEmpresa = " & My.Settings.IdEmpresa & " AND IdDelegacion = " & My.Settings.IdDelegacion &
                  "  AND IdError = " & SQLString(aIdError)
-                If CInt(pCn.DameValorCampo(Siexiste, "")) = 0 Then
+                If CInt(pCn.DameValorCampo(sql, "")) = 0 Then
 
-                    Siexiste = "INSERT INTO Envios_Mail_Errores_Configuracion(Objeto, IdEmpresa,IdDelegacion,IdError, Descrip, Numero, Fecha_Hora) "
-                    Siexiste = Siexiste & "SELECT 'Configuración'," & My.Settings.IdEmpresa & "," & My.Settings.IdDelegacion & "," & SQLString(aIdError) & "," & SQLString(aDescripError) & ", 1, GETDATE()"
+                    sql = "INSERT INTO Envios_Mail_Errores_Configuracion(Objeto, IdEmpresa,IdDelegacion,IdError, Descrip, Numero, Fecha_Hora) "
+                    sql = sql & "SELECT 'Configuración'," & My.Settings.IdEmpresa & "," & My.Settings.IdDelegacion & "," & SQLString(aIdError) & "," & SQLString(aDescripError) & ", 1, GETDATE()"
 
-                    pCn.ExecuteSql(Siexiste)
+                    pCn.ExecuteSql(sql)
                 Else
-                    Siexiste = "UPDATE Envios_Mail_Errores_Configuracion SET Numero = Numero + 1, Fecha_Hora=GETDATE(), Descrip = " & SQLString(aDescripError) & " WHERE Objeto ='Configuración' AND IdEmpresa = " & My.Settings.IdEmpresa & " AND IdDelegacion = " & My.Settings.IdDelegacion &
+                    sql = "UPDATE Envios_Mail_Errores_Configuracion SET Numero = Numero + 1, Fecha_Hora=GETDATE(), Descrip = " & SQLString(aDescripError) & " WHERE Objeto ='Configuración' AND IdEmpresa = " & My.Settings.IdEmpresa & " AND IdDelegacion = " & My.Settings.IdDelegacion &
                      "  AND IdError = " & SQLString(aIdError)
-                    pCn.ExecuteSql(Siexiste)
+                    pCn.ExecuteSql(sql)
                 End If
             End If
 

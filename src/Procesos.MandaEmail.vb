@@ -20,14 +20,13 @@ Partial Public Class Procesos
         Dim sCC As String = ""
         Dim sCCO As String = ""
         Dim sWhere As String = ""
-        Dim sKey As String = ""
         Dim dr As DataRow = Nothing
         Dim iCount As Integer = 0
         Dim IdClasificacion As Integer = 0
         Dim sDescrip As String = ""
         Dim sTipo As String
         Dim sError As String = ""
-        Dim pdoneFile As String = ""
+        Dim FicheroDocumento As String = ""
         Dim idDocObjeto As Integer = 0
         Dim MailBody As String = ""
         Dim idInforme As Integer
@@ -35,13 +34,13 @@ Partial Public Class Procesos
         Dim Listado As String = ""
         Dim Fichero_Listado As String = ""
         Dim pFichero As String = ""
-        Dim pdoneMail As String = ""
-        Dim Bandeja As Integer
-        Dim f As Integer
+        Dim FicheroMail As String = ""
+        Dim IdDocumentoGenerado As Integer
+        Dim IdFactura As Integer
         Dim Tipo_Factura As Integer = 0
         Dim TipoEnvio As Integer = 0
         Dim id_Empresa As Integer
-        Dim Id_Doc2 As Integer
+        Dim IdDoc As Integer
         Dim idEmpleado As Integer
 
         Dim _Servidor As String = ""
@@ -52,7 +51,6 @@ Partial Public Class Procesos
 
         ' Starts with the company setting and is replaced by each row's IdDelegacion.
         Dim idDelegacion As Integer = My.Settings.IdEmpresa
-        Dim idDelegacionCorreo As Integer = 0
         Dim Mail_Firma As String = ""
         Dim Mail_TextoEntrada As String = ""
         Dim Mail_TextoPie As String = ""
@@ -242,12 +240,12 @@ Partial Public Class Procesos
                 For Each dr In driFiltros.Rows
                     sTipo = ""
                     sError = ""
-                    pdoneFile = ""
-                    pdoneMail = ""
+                    FicheroDocumento = ""
+                    FicheroMail = ""
                     pFichero = ""
                     Listado = ""
                     Fichero_Listado = ""
-                    Bandeja = 0
+                    IdDocumentoGenerado = 0
                     idEmpleado = -1
 
                     ' The company is looked up through each row's delegation. id_Empresa is what
@@ -261,7 +259,7 @@ Partial Public Class Procesos
                     '----------------------------------------------
                     sFrom = dr("Objeto").ToString
                     idDocObjeto = CInt(dr("IdDocObjeto"))
-                    Id_Doc2 = CInt(dr("IdDoc"))
+                    IdDoc = CInt(dr("IdDoc"))
                     Tipo_Factura = CInt(dr("Tipo_Factura"))
                     TipoEnvio = CInt(dr("Tipo_Envio"))
 
@@ -346,7 +344,7 @@ Partial Public Class Procesos
                         'Se obtiene el id_doc 
                         '-------------------------
                         Dim sError_AUX As String = ""
-                        Id_Doc2 = CInt(dr("IdDoc"))
+                        IdDoc = CInt(dr("IdDoc"))
                         If Not ValidarEnvioMail(dr, True, sError_AUX) Then
                             Call Gestiona_Error("Impresion_Ahora._MandaEmail", sError_AUX, True, False, False, dr, "Error al procesar registro", sError_AUX)
                             Continue For
@@ -356,7 +354,7 @@ Partial Public Class Procesos
                         ' Enviado = 1 is only set when EnviarMail succeeds. On failure the row
                         ' stays pending and is picked up again on the next run.
                         If EnviarMail(dr, TipoEnvio, id_Empresa) Then
-                            pCn.ExecuteSql("UPDATE Envios_Mail_Pendientes SET Enviado = 1 WHERE IdDoc=" & Id_Doc2)
+                            pCn.ExecuteSql("UPDATE Envios_Mail_Pendientes SET Enviado = 1 WHERE IdDoc=" & IdDoc)
                             iCount += 1
 
                             If Num_Fac_Envio <> 0 Then
@@ -487,13 +485,13 @@ Partial Public Class Procesos
                             End If
                         End If
 
-                        If Not GeneraDocumento(sFromDocumento, idDocObjeto, sTipo, IdClasificacion, sDescrip, pdoneFile, pdoneMail, Tipo_Factura, TipoEnvio, sError, Bandeja) Then
+                        If Not GeneraDocumento(sFromDocumento, idDocObjeto, sTipo, IdClasificacion, sDescrip, FicheroDocumento, FicheroMail, Tipo_Factura, TipoEnvio, sError, IdDocumentoGenerado) Then
                             Call Gestiona_Error("Impresion_Ahora._MandaEmail.pGenerar_Documento_Mail", "Error generando documento", True, False, False, dr, "Error Generando Documento", sError)
                         Else
                             Enviar_Registro = New Registro
                             If Tipo_Factura = 1 Then '---------- GENERAR DOCUMENTO FIRMADO ---------------
                                 If sFrom = "Facturas" Then
-                                    f = CInt(pCn.DameValorCampo("SELECT IdFactura FROM Facturas_Cli_Cab WHERE IdDoc=" & idDocObjeto, ""))
+                                    IdFactura = CInt(pCn.DameValorCampo("SELECT IdFactura FROM Facturas_Cli_Cab WHERE IdDoc=" & idDocObjeto, ""))
                                 End If
 
                                 '-------------------------------
@@ -502,23 +500,23 @@ Partial Public Class Procesos
 
                                 If TipoEnvio = 1 Then
                                     ' When signing, the PDF is first rendered to a "_SF.PDF" name
-                                    ' and the signed result is written to pdoneFile. The unsigned
+                                    ' and the signed result is written to FicheroDocumento. The unsigned
                                     ' file is deleted afterwards. Example: "C:\Docs\F001.pdf"
                                     ' becomes "C:\Docs\F001_SF.PDF". The Left(..., Len-4) cut
                                     ' assumes a dot plus a three-letter extension.
-                                    pFichero = Left(pdoneFile, Len(pdoneFile) - 4) & "_SF.PDF"
+                                    pFichero = Left(FicheroDocumento, Len(FicheroDocumento) - 4) & "_SF.PDF"
                                 Else
-                                    pFichero = pdoneFile
+                                    pFichero = FicheroDocumento
                                 End If
 
-                                If Not ValidaRutaCompleta(pdoneFile, _pError) Then
-                                    ' Bandeja is the Id of the Documentos_CEESI row for this
+                                If Not ValidaRutaCompleta(FicheroDocumento, _pError) Then
+                                    ' IdDocumentoGenerado is the Id of the Documentos_CEESI row for this
                                     ' document. Every failure path below deletes that row and the
                                     ' files written so far, so a document that was not sent leaves
                                     ' no record and can be generated again on the next run.
-                                    sql = "DELETE FROM Documentos_CEESI WHERE Id=" & Bandeja
+                                    sql = "DELETE FROM Documentos_CEESI WHERE Id=" & IdDocumentoGenerado
                                     pCn.ExecuteSql(sql)
-                                    If IsBlank(_pError) Then _pError = pdoneFile
+                                    If IsBlank(_pError) Then _pError = FicheroDocumento
                                     Call Gestiona_Error("Impresion_Ahora._MandaEmail.ValidaRutaCompleta", "Error Creando Directorio", True, False, False, dr, "Error Creando Directorio", _pError)
                                     Continue For
                                 End If
@@ -527,9 +525,9 @@ Partial Public Class Procesos
                                 ' Se genera el fichero PDF
                                 '-----------------------------
                                 If Not ImprimirGenerarPDF(sDescrip, sFrom, sWhere, Fichero_Listado, pFichero, _pError) Then
-                                    sql = "DELETE FROM Documentos_CEESI WHERE Id=" & Bandeja
+                                    sql = "DELETE FROM Documentos_CEESI WHERE Id=" & IdDocumentoGenerado
                                     pCn.ExecuteSql(sql)
-                                    BorraFichero(pdoneMail)
+                                    BorraFichero(FicheroMail)
                                     BorraFichero(pFichero)
                                     AmpliarMensajeError(_pError, sFrom, idDocObjeto)
                                     Call Gestiona_Error("Impresion_Ahora._MandaEmail.ImprimirGenerarPDF", "Error generando PDF", True, False, False, dr, "Error Generando PDF", _pError)
@@ -541,8 +539,8 @@ Partial Public Class Procesos
                                     '-----------------------------
                                     ' Se llama a firmar
                                     '-----------------------------
-                                    If Not Firma_Documento(id_Empresa, pFichero, pdoneFile, dr, _pError) Then
-                                        pCn.ExecuteSql("DELETE FROM Documentos_CEESI WHERE Id=" & Bandeja)
+                                    If Not Firma_Documento(id_Empresa, pFichero, FicheroDocumento, dr, _pError) Then
+                                        pCn.ExecuteSql("DELETE FROM Documentos_CEESI WHERE Id=" & IdDocumentoGenerado)
                                         BorraFichero(pFichero)
                                         Call AmpliarMensajeError(_pError, sFrom, idDocObjeto)
                                         Call Gestiona_Error("Impresion_Ahora._MandaEmail.Firma_Documento", "Error generando Firma Documento", True, True, False, dr, "Error Firmando Documento", _pError)
@@ -552,20 +550,20 @@ Partial Public Class Procesos
                                     End If
                                 End If
 
-                                Enviar_Registro.FicheroEmail = pdoneMail
-                                Enviar_Registro.IdDocumento = Bandeja
+                                Enviar_Registro.FicheroEmail = FicheroMail
+                                Enviar_Registro.IdDocumento = IdDocumentoGenerado
                                 Enviar_Registro.IdDocObjeto = idDocObjeto
-                                Enviar_Registro.FicheroDocumento = pdoneFile
-                                Enviar_Registro.IdDoc = Id_Doc2
+                                Enviar_Registro.FicheroDocumento = FicheroDocumento
+                                Enviar_Registro.IdDoc = IdDoc
 
                                 ' Descrip is a second path in the same folder, named after the
                                 ' document description. The characters passed to
                                 ' QuitarCaracteresEspeciales cannot appear in Windows file names.
                                 ' In grouped mode these files are deleted after the grouped send.
-                                If Not IsBlank(sDescrip) AndAlso Not IsBlank(pdoneFile) Then
-                                    Enviar_Registro.Descrip = Path.GetDirectoryName(pdoneFile) & "\"
+                                If Not IsBlank(sDescrip) AndAlso Not IsBlank(FicheroDocumento) Then
+                                    Enviar_Registro.Descrip = Path.GetDirectoryName(FicheroDocumento) & "\"
                                     Enviar_Registro.Descrip &= QuitarCaracteresEspeciales(sDescrip.ToString, ":<>/*?\")
-                                    Enviar_Registro.Descrip &= Path.GetExtension(pdoneFile)
+                                    Enviar_Registro.Descrip &= Path.GetExtension(FicheroDocumento)
                                 End If
 
                                 Enviar_Registro.Objeto = sFrom.ToString
@@ -581,21 +579,21 @@ Partial Public Class Procesos
                                 Lista_Registros_Individual.Add(Enviar_Registro)
 
                             Else '---------- GENERAR DOCUMENTO XML ---------------
-                                ' The XML is written next to pdoneFile with the extension changed
+                                ' The XML is written next to FicheroDocumento with the extension changed
                                 ' to .xml.
-                                pFichero = System.IO.Path.ChangeExtension(pdoneFile, "xml")
-                                f = CInt(pCn.DameValorCampo("SELECT IdFactura FROM Facturas_Cli_Cab WHERE IdDoc=" & idDocObjeto, ""))
+                                pFichero = System.IO.Path.ChangeExtension(FicheroDocumento, "xml")
+                                IdFactura = CInt(pCn.DameValorCampo("SELECT IdFactura FROM Facturas_Cli_Cab WHERE IdDoc=" & idDocObjeto, ""))
 
-                                If Not ValidaRutaCompleta(pdoneFile, _pError) Then
-                                    sql = "DELETE FROM Documentos_CEESI WHERE Id=" & Bandeja
+                                If Not ValidaRutaCompleta(FicheroDocumento, _pError) Then
+                                    sql = "DELETE FROM Documentos_CEESI WHERE Id=" & IdDocumentoGenerado
                                     pCn.ExecuteSql(sql)
-                                    BorraFichero(pdoneFile)
+                                    BorraFichero(FicheroDocumento)
                                     Call Gestiona_Error("Impresion_Ahora._MandaEmail.ValidaRutaCompleta", "Error Creando Directorio", True, True, False, dr, "Error Creando Directorio", _pError)
                                     Continue For
                                 End If
 
-                                If Not GeneraXML(pFichero, Id_Doc2, _pError) Then
-                                    sql = "DELETE FROM Documentos_CEESI WHERE Id=" & Bandeja
+                                If Not GeneraXML(pFichero, IdDoc, _pError) Then
+                                    sql = "DELETE FROM Documentos_CEESI WHERE Id=" & IdDocumentoGenerado
                                     pCn.ExecuteSql(sql)
                                     BorraFichero(pFichero)
                                     Call AmpliarMensajeError(_pError, sFrom, idDocObjeto)
@@ -606,11 +604,11 @@ Partial Public Class Procesos
                                 ' Only Tipo_Factura 2 signs the XML. Other XML types go out
                                 ' unsigned.
                                 If Tipo_Factura = 2 Then
-                                    If Not FirmaXML(pdoneFile, pFichero, id_Empresa, _pError) Then
-                                        sql = "DELETE FROM Documentos_CEESI WHERE Id=" & Bandeja
+                                    If Not FirmaXML(FicheroDocumento, pFichero, id_Empresa, _pError) Then
+                                        sql = "DELETE FROM Documentos_CEESI WHERE Id=" & IdDocumentoGenerado
                                         pCn.ExecuteSql(sql)
                                         BorraFichero(pFichero)
-                                        BorraFichero(pdoneFile)
+                                        BorraFichero(FicheroDocumento)
                                         Call AmpliarMensajeError(_pError, sFrom, idDocObjeto)
                                         Call Gestiona_Error("Impresion_Ahora._MandaEmail.FirmaXML", "Error Firmando fichero XML", True, True, False, dr, "Error Firmando XML", _pError)
                                         Continue For
@@ -624,22 +622,22 @@ Partial Public Class Procesos
                                 Select Case TipoEnvio
                                     Case 0, 2
                                         If Not EnviaXML(_pError) Then
-                                            sql = "DELETE FROM Documentos_CEESI WHERE Id=" & Bandeja
+                                            sql = "DELETE FROM Documentos_CEESI WHERE Id=" & IdDocumentoGenerado
                                             pCn.ExecuteSql(sql)
-                                            BorraFichero(pdoneFile)
+                                            BorraFichero(FicheroDocumento)
                                             Call AmpliarMensajeError(_pError, sFrom, idDocObjeto)
                                             Call Gestiona_Error("Impresion_Ahora._MandaEmail.EnviaXML", "Error enviando fichero XML", True, True, False, dr, "Error Enviando XML", _pError)
                                             Continue For
                                         End If
 
                                     Case 1, 3
-                                        If Not CopiaXML(pdoneFile, sDescrip, _pError) Then
+                                        If Not CopiaXML(FicheroDocumento, sDescrip, _pError) Then
                                             ' For a failed copy, the Documentos_CEESI row and the
-                                            ' file are only removed when Bandeja is positive.
-                                            If Bandeja > 0 Then
-                                                sql = "DELETE FROM Documentos_CEESI WHERE Id=" & Bandeja
+                                            ' file are only removed when IdDocumentoGenerado is positive.
+                                            If IdDocumentoGenerado > 0 Then
+                                                sql = "DELETE FROM Documentos_CEESI WHERE Id=" & IdDocumentoGenerado
                                                 pCn.ExecuteSql(sql)
-                                                BorraFichero(pdoneFile)
+                                                BorraFichero(FicheroDocumento)
                                             End If
 
                                             Call AmpliarMensajeError(_pError, sFrom, idDocObjeto)
@@ -649,7 +647,7 @@ Partial Public Class Procesos
                                 End Select
                                 ' The XML path marks the pending row as sent here, once
                                 ' generation, signing and sending or copying have all succeeded.
-                                pCn.ExecuteSql("UPDATE Envios_Mail_Pendientes SET Enviado = 1 WHERE IdDoc=" & Id_Doc2)
+                                pCn.ExecuteSql("UPDATE Envios_Mail_Pendientes SET Enviado = 1 WHERE IdDoc=" & IdDoc)
 
                             End If
                             '-----------------------------------------------------
@@ -666,12 +664,12 @@ Partial Public Class Procesos
                             If IsBlank(Agrupacion_Correo) OrElse Agrupacion_Correo = "IdEmpleado" Then
                                 'Eñ correo se enviará directamente(SIN AGRUPAR)
                                 If esSensei Then
-                                    If Not SenseiArchivosAdjuntos(Id_Doc2, pdoneMail, dr, Lista_Registros_Individual, _pError) Then
+                                    If Not SenseiArchivosAdjuntos(IdDoc, FicheroMail, dr, Lista_Registros_Individual, _pError) Then
                                         Call Gestiona_Error("Impresion_Ahora._MandaEmail.ArchivosAdjuntos", "Error adjuntando los archivos al correo", True, True, False, dr, "Error adjuntando los archivos al correo", _pError)
                                     End If
                                 Else
                                     'Enviamos por login y password para el resguardo
-                                    If Not EstandarArchivosAdjuntos(Id_Doc2, pdoneMail, dr, Lista_Registros_Individual, _pError) Then
+                                    If Not EstandarArchivosAdjuntos(IdDoc, FicheroMail, dr, Lista_Registros_Individual, _pError) Then
                                         Call Gestiona_Error("Impresion_Ahora._MandaEmail.ArchivosAdjuntos", "Error adjuntando los archivos al correo", True, True, False, dr, "Error adjuntando los archivos al correo", _pError)
                                     End If
                                 End If
@@ -703,13 +701,13 @@ Partial Public Class Procesos
                 If Lista_Registros_Individual.Count <> 0 Then
                     'Depende de si se envia por sensei o por el sistema actual
                     If esSensei Then
-                        If Not SenseiArchivosAdjuntos(Id_Doc2, pdoneMail, dr, Lista_Registros_Individual, _pError) Then
+                        If Not SenseiArchivosAdjuntos(IdDoc, FicheroMail, dr, Lista_Registros_Individual, _pError) Then
                             Call Gestiona_Error("Impresion_Ahora._MandaEmail.ArchivosAdjuntos", "Error adjuntando los archivos al correo", True, True, False, dr, "Error adjuntando los archivos al correo", _pError)
                         End If
 
                     Else
                         'Las Facturas se envían con login y password normales
-                        If Not EstandarArchivosAdjuntos(Id_Doc2, pdoneMail, dr, Lista_Registros_Individual, _pError) Then
+                        If Not EstandarArchivosAdjuntos(IdDoc, FicheroMail, dr, Lista_Registros_Individual, _pError) Then
                             Call Gestiona_Error("Impresion_Ahora._MandaEmail.ArchivosAdjuntos", "Error adjuntando los archivos al correo", True, True, False, dr, "Error adjuntando los archivos al correo", _pError)
                         End If
                     End If

@@ -92,7 +92,7 @@ Public Class FACeTests
         Entorno.Ejecutar("INSERT INTO Documentos_CEESI (Objeto, IdDocObjeto, Nombre, Documento, Anexo) VALUES ('Factura', 1, 'Albarán', '1_Albaran.pdf', 1)")
         Pendiente(0, 1)
 
-        Assert.Equal(2, Await Ciclo())  ' ULBL_Ab: creada en la plataforma, falta adjuntar
+        Assert.Equal(2, Await Ciclo())  ' Pendiente_Adjuntos: creada en la plataforma, falta adjuntar
         Assert.Equal(4, Await Ciclo())  ' Enviado: con el ZIP del PDF y del documento
         Dim lZip As String = Directory.GetFiles(pApi.Carpeta, "*.zip").Single
         Using lArchivo As ZipArchive = ZipFile.OpenRead(lZip)
