@@ -38,7 +38,7 @@ Partial Public Class Procesos
             ' ServerCertificateValidationCallback and SecurityProtocol are process-wide
             ' ServicePointManager settings, so they apply to every other connection in the
             ' process, not just this client.
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptValidCertificates
             Using client As New HttpClient(handler)
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
                 ' Result blocks, and failures arrive wrapped in an AggregateException, which the
@@ -98,7 +98,7 @@ Partial Public Class Procesos
     ''' Returns True only when SslPolicyErrors is None, so any chain or name error on the
     ''' certificate makes the handshake fail.
     ''' </summary>
-    Public Function AcceptAllCertifications(sender As Object, certification As X509Certificate, chain As X509Chain, sslPolicyErrors As SslPolicyErrors) As Boolean
+    Public Function AcceptValidCertificates(sender As Object, certification As X509Certificate, chain As X509Chain, sslPolicyErrors As SslPolicyErrors) As Boolean
         Return sslPolicyErrors = SslPolicyErrors.None
     End Function
     Public Sub CargaDatosOAuth2()
@@ -140,7 +140,7 @@ Partial Public Class Procesos
             Dim handler As New HttpClientHandler With {
                 .ClientCertificateOptions = ClientCertificateOption.Manual
             }
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptValidCertificates
             Using client As New HttpClient(handler)
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
                 Using response As HttpResponseMessage = client.SendAsync(request).Result
@@ -157,9 +157,7 @@ Partial Public Class Procesos
                         ' The token is expected under the "response" key. If that key is missing,
                         ' ToString on Nothing throws, and the error is reported as "ObtenerToken
                         ' (E)".
-                        Dim Token As String = jsonResponse.SelectToken("response").ToString
-
-                        Return Token
+                        Return jsonResponse.SelectToken("response").ToString
                     End Using
                 End Using
             End Using
@@ -220,10 +218,9 @@ Partial Public Class Procesos
                 Dim TipoFactura As Integer = dr("Tipo_Factura")
                 Dim TipoEnvio As Integer = dr("Tipo_Envio")
                 Dim Email As String = dr("EMAIL").ToString.Replace(";", ",").Replace(" ", "")
-                Email = Email.ToString.Trim(",".ToCharArray())
+                Email = Email.Trim(",".ToCharArray())
                 If IsBlank(Email) Then
-                    Dim errorMensaje As String = "Se debe añadir un email"
-                    Gestiona_Error(1, "Impresion_Ahora._APIFACe", "Error con el email de contacto: Se debe añadir un email", True, False, False, dr, "Error con el email de destino", errorMensaje)
+                    Gestiona_Error(1, "Impresion_Ahora._APIFACe", "Error con el email de contacto: Se debe añadir un email", True, False, False, dr, "Error con el email de destino", "Se debe añadir un email")
                     Continue For
                 End If
                 ' Only Tipo_Factura 1 with Tipo_Envio 2 is sent. Every other combination is logged
@@ -272,9 +269,7 @@ Partial Public Class Procesos
             Dim responseContent As String = Await response.Content.ReadAsStringAsync()
             ' The status code is not checked, so an error body is also deserialized into
             ' RespuestaLogin.
-            Dim loginResponse As RespuestaLogin = JsonConvert.DeserializeObject(Of RespuestaLogin)(responseContent)
-
-            Return loginResponse
+            Return JsonConvert.DeserializeObject(Of RespuestaLogin)(responseContent)
         Catch ex As Exception
             ' A bare Throw keeps the original stack trace.
             Throw

@@ -178,8 +178,6 @@ Partial Public Class Procesos
                                     ByVal aIdEmpresa As Integer,
                                     ByRef aError As String) As Boolean
 
-        Dim lRet As Boolean = False
-
         Try
             Dim lFichero = aFichero_SinFirma.ToString()
             ' The signed output goes next to the input with the extension replaced, e.g.
@@ -197,18 +195,13 @@ Partial Public Class Procesos
                 Throw New Exception("no se puede abrir el fichero " & lFichero)
             End If
 
-            Dim m_Preserve As Boolean = True
             ' Firma el xml.
             With New SBXMLSig.TElXMLSigner()
                 Dim lXadesProcessor As SBXMLAdESIntf.TElXAdESSigner = Nothing
-                Dim lAuthentication_HmacData As SBXMLSec.TElXMLKeyInfoHMACData = Nothing
-                Dim lAuthentication_RsaData As SBXMLSec.TElXMLKeyInfoRSAData = Nothing
                 Dim lAuthentication_X509Data As SBXMLSec.TElXMLKeyInfoX509Data = Nothing
-                Dim lAuthentication_PgpData As SBXMLSec.TElXMLKeyInfoPGPData = Nothing
                 Dim lReference As SBXMLSec.TElXMLReference = Nothing
                 Dim lReferences As New SBXMLSec.TElXMLReferenceList
 
-                Dim lHttpClient As SBHTTPSClient.TElHTTPSClient = Nothing
                 Dim lTSPClient As SBTSPClient.TElFileTSPClient = Nothing
                 Dim source As FileStream = Nothing
                 Dim reference_ As SBXMLSec.TElXMLReference = Nothing
@@ -285,16 +278,12 @@ Partial Public Class Procesos
 
                     .XAdESProcessor.SignerRole.ClaimedRoles.AddText(.XAdESProcessor.XAdESVersion, FXMLDocument, "emisor")
                     .XAdESProcessor.PolicyId.SigPolicyId.Description = "Pol&#237;tica de firma electr&#243;nica para facturaci&#243;n electr&#243;nica con formato Facturae"
-                    Dim llValor As String
-
-                    llValor = Doc_Politica_firma
-                    .XAdESProcessor.PolicyId.SigPolicyId.Identifier = llValor
+                    .XAdESProcessor.PolicyId.SigPolicyId.Identifier = Doc_Politica_firma
                     .XAdESProcessor.PolicyId.SigPolicyHash.DigestMethod = SBXMLSec.DigestMethodToURI(SBXMLSec.xdmSHA1)
                     ' This digest is paired with the policy identifier in Doc_Politica_firma and
                     ' the SHA-1 method set just above. Changing one without the others leaves the
                     ' policy hash inconsistent.
-                    Dim llValor1 As String = "Ohixl6upD6av8N7pEvDABhEL6hM="
-                    .XAdESProcessor.PolicyId.SigPolicyHash.DigestValue = SBUtils.BytesOfString(SBEncoding.Base64DecodeString(llValor1))
+                    .XAdESProcessor.PolicyId.SigPolicyHash.DigestValue = SBUtils.BytesOfString(SBEncoding.Base64DecodeString("Ohixl6upD6av8N7pEvDABhEL6hM="))
                     ' An empty http_Timestamp means no timestamp is requested. A Nothing value
                     ' makes ToString throw, and the outer Catch returns False.
                     If Not IsBlank(http_Timestamp.ToString()) Then
@@ -393,9 +382,6 @@ Partial Public Class Procesos
                     If Not lAuthentication_X509Data Is Nothing Then
                         Call lAuthentication_X509Data.Dispose()
                     End If
-                    If Not lAuthentication_PgpData Is Nothing Then
-                        Call lAuthentication_PgpData.Dispose()
-                    End If
                     If source IsNot Nothing Then
                         Call source.Dispose()
                     End If
@@ -486,14 +472,12 @@ Partial Public Class Procesos
     End Function
 
     Public Function EnviaXML(ByRef aError As String) As Boolean
-        Dim lRet As Boolean = False
-
         Try
             Return True
         Catch ex As Exception
             Gestiona_Error("Impresion_Ahora._MandaEmail.EnviaXML", ex.Message, True, False, False, Nothing)
         End Try
-        Return lRet
+        Return False
     End Function
 
     Public Event OnTimestampNeeded As TSBTimestampNeededEvent
@@ -506,7 +490,7 @@ Partial Public Class Procesos
         Dim lRet As Boolean
         Dim lFichero As String = ""
         Dim inStr As System.IO.FileStream
-        Dim nPKI As Integer
+        Dim lIndiceFirma As Integer
 
         Dim Signature As SBPDF.TElPDFSignature
         Dim lSubject As String = ""
@@ -534,8 +518,8 @@ Partial Public Class Procesos
                     End If
 
                     ' (2) Procedemos a la firma del Pdf.
-                    nPKI = Document.AddSignature()
-                    Signature = Document.Signatures(nPKI)
+                    lIndiceFirma = Document.AddSignature()
+                    Signature = Document.Signatures(lIndiceFirma)
                     Signature.Handler = PublicKeyHandler
                     Signature.SigningTime = DateTime.Now.ToUniversalTime()
                     Signature.Reason = "Soy el propietario del documento"
@@ -581,7 +565,7 @@ Partial Public Class Procesos
                 Finally
                     ' lRet is True only when every step above completed, so the Close argument
                     ' reflects whether the signing setup succeeded.
-                    Document.Close((lRet))
+                    Document.Close(lRet)
                 End Try
             Finally
                 inStr.Close()
@@ -615,14 +599,10 @@ Partial Public Class Procesos
 
     Sub mandarPeticionTSA(ByVal Sender As Object, ByVal RequestStream As System.IO.Stream, ByVal ReplyStream As System.IO.Stream, ByRef Succeeded As Boolean)
 
-        Dim m_token As Integer = 1
-
         Try
 
-            Dim password As String = ""
-
             ' Create the request.
-            Dim request As HttpWebRequest = CType(HttpWebRequest.Create(http_Timestamp.ToString), HttpWebRequest)
+            Dim request As HttpWebRequest = CType(HttpWebRequest.Create(http_Timestamp), HttpWebRequest)
 
             ' Set the Method property of the request to POST.
             request.Method = "POST"
@@ -675,8 +655,6 @@ Partial Public Class Procesos
         Catch ex As Exception
             Succeeded = False
         End Try
-
-        m_token = 2
 
     End Sub
 

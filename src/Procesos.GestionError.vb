@@ -574,13 +574,11 @@ Partial Public Class Procesos
     ''' </summary>
     Public Shared Function DecodeBase64ToString(ByVal valor As String) As String
         Dim decodedBytes As Byte() = Convert.FromBase64String(valor)
-        Dim decodedText As String = System.Text.Encoding.UTF8.GetString(decodedBytes)
-        Return decodedText
+        Return System.Text.Encoding.UTF8.GetString(decodedBytes)
     End Function
     Public Shared Function EncodeStrToBase64(ByVal valor As String) As String
         Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(valor)
-        Dim base64String As String = Convert.ToBase64String(byteArray)
-        Return base64String
+        Return Convert.ToBase64String(byteArray)
     End Function
 
 
@@ -596,9 +594,9 @@ Partial Public Class Procesos
             Dim p(3) As System.Data.SqlClient.SqlParameter
 
             Resultado = aRow("IdDoc")
-            p(1) = New System.Data.SqlClient.SqlParameter("@IdDoc", CType(Resultado, Integer))
-            p(2) = New System.Data.SqlClient.SqlParameter("@IdError", CType(aIdError, String))
-            p(3) = New System.Data.SqlClient.SqlParameter("@DescripError", CType(aDescripError, String))
+            p(1) = New System.Data.SqlClient.SqlParameter("@IdDoc", Resultado)
+            p(2) = New System.Data.SqlClient.SqlParameter("@IdError", aIdError)
+            p(3) = New System.Data.SqlClient.SqlParameter("@DescripError", aDescripError)
 
 
             If pCn.Estado <> ConnectionState.Open Then
@@ -626,9 +624,9 @@ Partial Public Class Procesos
             Dim p(3) As System.Data.SqlClient.SqlParameter
 
             Resultado = aRow("IdDoc")
-            p(1) = New System.Data.SqlClient.SqlParameter("@IdDoc", CType(Resultado, Integer))
-            p(2) = New System.Data.SqlClient.SqlParameter("@IdError", CType(aIdError, String))
-            p(3) = New System.Data.SqlClient.SqlParameter("@DescripError", CType(aDescripError, String))
+            p(1) = New System.Data.SqlClient.SqlParameter("@IdDoc", Resultado)
+            p(2) = New System.Data.SqlClient.SqlParameter("@IdError", aIdError)
+            p(3) = New System.Data.SqlClient.SqlParameter("@DescripError", aDescripError)
 
 
             If pCn.Estado <> ConnectionState.Open Then
@@ -741,7 +739,6 @@ Partial Public Class Procesos
     Public Sub EnviarMailAPI(ByVal DatosMail As MailParams)
 
         Dim token As CancellationToken = New CancellationTokenSource().Token
-        Dim mErrores As String = ""
 
         Try
 

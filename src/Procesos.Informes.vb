@@ -3,7 +3,6 @@ Imports DevExpress.DataAccess.Sql
 Partial Public Class Procesos
 
     Function GeneraXML(ByVal aFichero As String, ByVal aIdDocRegistro As Integer, ByRef aError As String) As Boolean
-        Dim SqlParamArray(1) As SqlClient.SqlParameter
         Dim dt As DataTable = Nothing
         Dim strError As String = ""
 
@@ -35,7 +34,6 @@ Partial Public Class Procesos
                 Dim rOpenReport As CRAXDDRT.Report
                 Dim RptTable As CRAXDDRT.DatabaseTable
                 Dim RptTables As CRAXDDRT.DatabaseTables
-                Dim Table_Report_Location As String
                 Dim Table_Report_Connection_Properties As CRAXDDRT.ConnectionProperties
 
                 '//Create Application object
@@ -53,7 +51,6 @@ Partial Public Class Procesos
                 '//Loop through each table in the Tables collection and update the connection information
                 RptTables = rOpenReport.Database.Tables
                 For Each RptTable In RptTables
-                    Table_Report_Location = RptTable.Name
                     '//Get the report connection parameters
                     Table_Report_Connection_Properties = RptTable.ConnectionProperties
                     '//Delete all existing entries in the collection
@@ -137,8 +134,7 @@ Partial Public Class Procesos
                 rOpenReport.Export(False)
 
             Else
-                Dim rpt As New DevExpress.XtraReports.UI.XtraReport()
-                rpt = DevExpress.XtraReports.UI.XtraReport.FromFile(aInforme, True)
+                Dim rpt As DevExpress.XtraReports.UI.XtraReport = DevExpress.XtraReports.UI.XtraReport.FromFile(aInforme, True)
 
                 'Establecemos metodo para cargar datos
                 AddHandler rpt.DataSourceDemanded, AddressOf Report_DataSourceDemanded
@@ -157,11 +153,6 @@ Partial Public Class Procesos
                     oDxAux.FlexybilizaReportCompleto(rpt, PathListados, True)
 
                 End If
-
-                Dim printSettings As New System.Drawing.Printing.PrinterSettings
-                printSettings = New System.Drawing.Printing.PrinterSettings With {
-                    .Copies = 1,
-                    .Collate = True}
 
                 rpt.RequestParameters = True
                 rpt.Margins = New System.Drawing.Printing.Margins(17, 19, 18, 20)
@@ -200,8 +191,8 @@ Partial Public Class Procesos
             Dim ds = oDxAux.DameSqlDataSource(Nothing)
             report.DataSource = ds
         Else
-            If TryCast(report.DataSource, DevExpress.DataAccess.Sql.SqlDataSource).Connection.ConnectionString <> pCn.ConnectionString Then
-                TryCast(report.DataSource, DevExpress.DataAccess.Sql.SqlDataSource).Connection.ConnectionString = pCn.ConnectionString
+            If rds.Connection.ConnectionString <> pCn.ConnectionString Then
+                rds.Connection.ConnectionString = pCn.ConnectionString
             End If
 
         End If
@@ -213,10 +204,10 @@ Partial Public Class Procesos
             rds.Connection.Open()
 
             If DBSchemaCacheado Is Nothing Then
-                TryCast(report.DataSource, DevExpress.DataAccess.Sql.SqlDataSource).ConnectionOptions.DbCommandTimeout = 500
-                TryCast(report.DataSource, DevExpress.DataAccess.Sql.SqlDataSource).RebuildResultSchema()
+                rds.ConnectionOptions.DbCommandTimeout = 500
+                rds.RebuildResultSchema()
 
-                DBSchemaCacheado = TryCast(report.DataSource, DevExpress.DataAccess.Sql.SqlDataSource).Connection.GetDBSchema()
+                DBSchemaCacheado = rds.Connection.GetDBSchema()
             End If
 
             Dim sql As String = qrySelect.GetSql(DBSchemaCacheado)
@@ -255,10 +246,10 @@ Partial Public Class Procesos
                     Dim qrySelect As DevExpress.DataAccess.Sql.SelectQuery = CType(qry, DevExpress.DataAccess.Sql.SelectQuery)
                     rds.Connection.Open()
                     If DBSchemaCacheado Is Nothing Then
-                        TryCast(report.DataSource, DevExpress.DataAccess.Sql.SqlDataSource).ConnectionOptions.DbCommandTimeout = 500
-                        TryCast(report.DataSource, DevExpress.DataAccess.Sql.SqlDataSource).RebuildResultSchema()
+                        rds.ConnectionOptions.DbCommandTimeout = 500
+                        rds.RebuildResultSchema()
 
-                        DBSchemaCacheado = TryCast(report.DataSource, DevExpress.DataAccess.Sql.SqlDataSource).Connection.GetDBSchema()
+                        DBSchemaCacheado = rds.Connection.GetDBSchema()
                     End If
 
                     Dim sql As String = qrySelect.GetSql(DBSchemaCacheado)

@@ -405,7 +405,7 @@ Partial Public Class Procesos
                             End If
 
                             sTo = dr("EMAIL").ToString.Replace(";", ",").Replace(" ", "")
-                            sTo = sTo.ToString.Trim(",".ToCharArray)
+                            sTo = sTo.Trim(",".ToCharArray)
 
                             If IsBlank(sTo) Then
                                 sError = "Se debe añadir un email al contacto o al cliente como destinatario del correo"
@@ -414,9 +414,9 @@ Partial Public Class Procesos
                             End If
 
                             sCC = dr("Email_CC").ToString.Replace(";", ",").Replace(" ", "")
-                            sCC = sCC.ToString.Trim(",".ToCharArray)
+                            sCC = sCC.Trim(",".ToCharArray)
                             sCCO = dr("Email_CCO").ToString.Replace(";", ",").Replace(" ", "")
-                            sCCO = sCCO.ToString.Trim(",".ToCharArray)
+                            sCCO = sCCO.Trim(",".ToCharArray)
 
                             Listado = dr("Listado").ToString
 
@@ -562,11 +562,11 @@ Partial Public Class Procesos
                                 ' In grouped mode these files are deleted after the grouped send.
                                 If Not IsBlank(sDescrip) AndAlso Not IsBlank(FicheroDocumento) Then
                                     Enviar_Registro.Descrip = Path.GetDirectoryName(FicheroDocumento) & "\"
-                                    Enviar_Registro.Descrip &= QuitarCaracteresEspeciales(sDescrip.ToString, ":<>/*?\")
+                                    Enviar_Registro.Descrip &= QuitarCaracteresEspeciales(sDescrip, ":<>/*?\")
                                     Enviar_Registro.Descrip &= Path.GetExtension(FicheroDocumento)
                                 End If
 
-                                Enviar_Registro.Objeto = sFrom.ToString
+                                Enviar_Registro.Objeto = sFrom
 
                                 ' Footers of the documents in one group are joined with "<br/>"
                                 ' into a single body.

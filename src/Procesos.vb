@@ -103,7 +103,7 @@ Partial Public Class Procesos
             lIdDocumento = aEnvio("IdDoc")
 
             lEmail = aEnvio("EMAIL").ToString.Replace(";", ",").Replace(" ", "")
-            lEmail = lEmail.ToString.Trim(",".ToCharArray)
+            lEmail = lEmail.Trim(",".ToCharArray)
 
             If General.IsBlank(lEmail) Then
                 lMsgError = "Se debe añadir un email al contacto o al cliente como destinatario del correo"
@@ -125,7 +125,7 @@ Partial Public Class Procesos
 
             lTextoCorporativo = aEnvio("TextoCorporativo").ToString
             If lTextoCorporativoObligatorio Then
-                If lTextoCorporativo.ToString.Length = 0 Then
+                If lTextoCorporativo.Length = 0 Then
                     lMsgError = "Error. Tiene marcado en el envío 'Incorporar texto corporativo' pero no existe dicho texto."
                     If aVerbose Then aMsgError = lMsgError
                     Return False
@@ -448,7 +448,7 @@ Partial Public Class Procesos
                 ' "C:\Docs\F001.pdf" and "Factura A1" give "C:\Docs\Factura A1.pdf".
                 If Not General.IsBlank(lDoc) AndAlso Not General.IsBlank(lFichero) Then
                     lRegistro.Descrip = IO.Path.GetDirectoryName(lFichero) & "\"
-                    lRegistro.Descrip &= QuitarCaracteresEspeciales(lDoc.ToString, ":<>/*?\")
+                    lRegistro.Descrip &= QuitarCaracteresEspeciales(lDoc, ":<>/*?\")
                     lRegistro.Descrip &= IO.Path.GetExtension(lFichero)
                 End If
 
@@ -492,11 +492,7 @@ Partial Public Class Procesos
                 End If
             End If
 
-            If SendMail2(lEMAIL, lEMail_CC, lEMail_CCO, lSubject, lBody, lTextoCorporativo, False, lServidorCorreo, lCuentaCorreo, lUsuarioCorreo, lContraseñaCorreo, lTipoSMTP, lRegistros, lMsgError) Then
-                Return True
-            Else
-                Return False
-            End If
+            Return SendMail2(lEMAIL, lEMail_CC, lEMail_CCO, lSubject, lBody, lTextoCorporativo, False, lServidorCorreo, lCuentaCorreo, lUsuarioCorreo, lContraseñaCorreo, lTipoSMTP, lRegistros, lMsgError)
 
         Catch ex As Exception
             Return False
@@ -525,52 +521,48 @@ Partial Public Class Procesos
             ' Información de documentos requeridos por el objeto a enviar
             '------------------------------------------------------------------
             RgAnexos = pCn.OpenDataTable("SELECT * FROM vEnvios_Mail_Pendientes_Anexos WHERE IdEnvio=" & aIdDoc, aMsgError)
-            Dim lExiste As Boolean
-            If True Then
-                For Each lDataRow As DataRow In RgAnexos.Rows
-                    lRegistro = New Registro
-                    ' Each annex carries the .eml path as well as its own file.
-                    If IsNothing(lRegistro.FicheroDocumento) Then lRegistro.FicheroEmail = aFichero_Mail
+            For Each lDataRow As DataRow In RgAnexos.Rows
+                lRegistro = New Registro
+                ' Each annex carries the .eml path as well as its own file.
+                lRegistro.FicheroEmail = aFichero_Mail
 
-                    ' El documento
-                    lRegistro.IdDocumento = lDataRow("IdDocumento")
-                    lRegistro.IdDocObjeto = aEnvio("IdDocObjeto")
-                    lDocumento = lDataRow("Documento").ToString
+                ' El documento
+                lRegistro.IdDocumento = lDataRow("IdDocumento")
+                lRegistro.IdDocObjeto = aEnvio("IdDocObjeto")
+                lDocumento = lDataRow("Documento").ToString
 
-                    ' The stored path is made relative before PATHFICHEROS is prepended. Double
-                    ' backslashes are collapsed and one leading backslash is dropped. For example,
-                    ' "\\Anexos\\A1.pdf" becomes "Anexos\A1.pdf".
-                    lFichero = pCn.DameValorCampo("SELECT dbo.DamePathFicheros(" & SharedUtils.SQLString(lDocumento) & ")", "").ToString
-                    lFichero = lFichero.Replace("\\", "\")
-                    If Left(lFichero, 1) = "\" Then
-                        lFichero = Mid(lFichero, 2)
-                    End If
-                    lFichero = lPathFicheros & lFichero
+                ' The stored path is made relative before PATHFICHEROS is prepended. Double
+                ' backslashes are collapsed and one leading backslash is dropped. For example,
+                ' "\\Anexos\\A1.pdf" becomes "Anexos\A1.pdf".
+                lFichero = pCn.DameValorCampo("SELECT dbo.DamePathFicheros(" & SharedUtils.SQLString(lDocumento) & ")", "").ToString
+                lFichero = lFichero.Replace("\\", "\")
+                If Left(lFichero, 1) = "\" Then
+                    lFichero = Mid(lFichero, 2)
+                End If
+                lFichero = lPathFicheros & lFichero
 
-                    ' A missing annex is recorded and ends the list with False. EnviarMail then
-                    ' sends nothing; _MandaEmail records the error and sends what was attached.
-                    lExiste = System.IO.File.Exists(lFichero)
-                    If Not lExiste Then
-                        Gestiona_Error("Impresion_Ahora.EstandarArchivosAdjuntos", "Error adjuntando documentos al correo", True, False, False, aEnvio, "Error adjuntando documentos", "El archivo " & lFichero & " no existe.")
-                        Return False
-                    End If
+                ' A missing annex is recorded and ends the list with False. EnviarMail then
+                ' sends nothing; _MandaEmail records the error and sends what was attached.
+                If Not System.IO.File.Exists(lFichero) Then
+                    Gestiona_Error("Impresion_Ahora.EstandarArchivosAdjuntos", "Error adjuntando documentos al correo", True, False, False, aEnvio, "Error adjuntando documentos", "El archivo " & lFichero & " no existe.")
+                    Return False
+                End If
 
-                    lRegistro.FicheroDocumento = lFichero
-                    lRegistro.IdDoc = aEnvio("IdDoc")
+                lRegistro.FicheroDocumento = lFichero
+                lRegistro.IdDoc = aEnvio("IdDoc")
 
-                    lRegistro.Descrip = lDataRow("Nombre").ToString
-                    ' A non-blank Observaciones replaces Nombre as the attachment name. The Sensei
-                    ' variant always uses Nombre and sets no Objeto.
-                    If Not General.IsBlank(lDataRow("Observaciones").ToString) Then
-                        lRegistro.Descrip = lDataRow("Observaciones").ToString
-                    End If
+                lRegistro.Descrip = lDataRow("Nombre").ToString
+                ' A non-blank Observaciones replaces Nombre as the attachment name. The Sensei
+                ' variant always uses Nombre and sets no Objeto.
+                If Not General.IsBlank(lDataRow("Observaciones").ToString) Then
+                    lRegistro.Descrip = lDataRow("Observaciones").ToString
+                End If
 
-                    lRegistro.Objeto = aEnvio("Objeto").ToString
-                    lRegistro.EsAdjunto = True
+                lRegistro.Objeto = aEnvio("Objeto").ToString
+                lRegistro.EsAdjunto = True
 
-                    aRegistros.Add(lRegistro)
-                Next
-            End If
+                aRegistros.Add(lRegistro)
+            Next
 
             Return True
 
@@ -603,40 +595,36 @@ Partial Public Class Procesos
             ' Información de documentos requeridos por el objeto a enviar
             '------------------------------------------------------------------
             RgAnexos = pCn.OpenDataTable("SELECT * FROM vEnvios_Mail_Pendientes_Anexos WHERE IdEnvio=" & aIdDoc, aMsgError)
-            Dim lExiste As Boolean
-            If True Then
-                For Each lDataRow As DataRow In RgAnexos.Rows
-                    lRegistro = New Registro
-                    If IsNothing(lRegistro.FicheroDocumento) Then lRegistro.FicheroEmail = aFichero_Mail
+            For Each lDataRow As DataRow In RgAnexos.Rows
+                lRegistro = New Registro
+                lRegistro.FicheroEmail = aFichero_Mail
 
-                    ' El documento
-                    lRegistro.IdDocumento = lDataRow("IdDocumento")
-                    lRegistro.IdDocObjeto = aEnvio("IdDocObjeto")
-                    lDocumento = lDataRow("Documento").ToString
+                ' El documento
+                lRegistro.IdDocumento = lDataRow("IdDocumento")
+                lRegistro.IdDocObjeto = aEnvio("IdDocObjeto")
+                lDocumento = lDataRow("Documento").ToString
 
-                    lFichero = pCn.DameValorCampo("SELECT dbo.DamePathFicheros(" & SharedUtils.SQLString(lDocumento) & ")", "").ToString
-                    lFichero = lFichero.Replace("\\", "\")
-                    If Left(lFichero, 1) = "\" Then
-                        lFichero = Mid(lFichero, 2)
-                    End If
-                    lFichero = lPathFicheros & lFichero
+                lFichero = pCn.DameValorCampo("SELECT dbo.DamePathFicheros(" & SharedUtils.SQLString(lDocumento) & ")", "").ToString
+                lFichero = lFichero.Replace("\\", "\")
+                If Left(lFichero, 1) = "\" Then
+                    lFichero = Mid(lFichero, 2)
+                End If
+                lFichero = lPathFicheros & lFichero
 
-                    lExiste = System.IO.File.Exists(lFichero)
-                    If Not lExiste Then
-                        Gestiona_Error("Impresion_Ahora.SenseiArchivosAdjuntos", "Error adjuntando documentos al correo", True, False, False, aEnvio, "Error adjuntando documentos", "El archivo " & lFichero & " no existe.")
-                        Return False
-                    End If
+                If Not System.IO.File.Exists(lFichero) Then
+                    Gestiona_Error("Impresion_Ahora.SenseiArchivosAdjuntos", "Error adjuntando documentos al correo", True, False, False, aEnvio, "Error adjuntando documentos", "El archivo " & lFichero & " no existe.")
+                    Return False
+                End If
 
-                    lRegistro.FicheroDocumento = lFichero
-                    lRegistro.IdDoc = aEnvio("IdDoc")
+                lRegistro.FicheroDocumento = lFichero
+                lRegistro.IdDoc = aEnvio("IdDoc")
 
-                    lRegistro.Descrip = lDataRow("Nombre").ToString
+                lRegistro.Descrip = lDataRow("Nombre").ToString
 
-                    lRegistro.EsAdjunto = True
+                lRegistro.EsAdjunto = True
 
-                    aRegistros.Add(lRegistro)
-                Next
-            End If
+                aRegistros.Add(lRegistro)
+            Next
 
             Return True
 

@@ -20,7 +20,6 @@ Public Class SrvImprimir
 
     Protected Overrides Sub OnStart(ByVal args() As String)
 
-        Dim pError As String = ""
 
         Try
 
@@ -35,7 +34,7 @@ Public Class SrvImprimir
             serverThread.Start()
 
         Catch ex As Exception
-            Me.LogServicio.WriteEntry("Error iniciando servicio: " & ex.Message.ToString(), EventLogEntryType.Error, LOG_ERROR)
+            Me.LogServicio.WriteEntry("Error iniciando servicio: " & ex.Message, EventLogEntryType.Error, LOG_ERROR)
         End Try
 
     End Sub
@@ -88,7 +87,7 @@ Public Class SrvImprimir
                         EventLog.WriteEntry("")
 
                         Dim pProcesos As New Procesos
-                        Dim pAddresTest = pRecibido.Replace("TEST ", "").ToString
+                        Dim pAddresTest = pRecibido.Replace("TEST ", "")
                         If Not String.IsNullOrEmpty(pAddresTest.Trim) Then
                             pProcesos.EsServicio = True
                             pProcesos.BBDD = My.Settings.BBDD
@@ -125,7 +124,7 @@ Public Class SrvImprimir
                         EventLog.WriteEntry("")
 
                         If Not IsNumeric(pRecibido.Replace("FRECUENCY ", "")) Then Continue While
-                        Dim pFrecuencia As Integer = CInt(pRecibido.Replace("FRECUENCY ", "").ToString)
+                        Dim pFrecuencia As Integer = CInt(pRecibido.Replace("FRECUENCY ", ""))
                         My.Settings.Frecuencia = pFrecuencia
                         My.Settings.Save()
 
@@ -194,7 +193,7 @@ Public Class SrvImprimir
             End If
 
         Catch ex As Exception
-            Me.LogServicio.WriteEntry("Error deteniendo el servicio: " & ex.Message.ToString(), EventLogEntryType.Error, LOG_ERROR)
+            Me.LogServicio.WriteEntry("Error deteniendo el servicio: " & ex.Message, EventLogEntryType.Error, LOG_ERROR)
         End Try
 
     End Sub
@@ -204,7 +203,7 @@ Public Class SrvImprimir
             _inicializaTodo()
 
         Catch ex As Exception
-            Me.LogServicio.WriteEntry("Error inicializando tareas: " & ex.Message.ToString(), EventLogEntryType.Error, LOG_ERROR)
+            Me.LogServicio.WriteEntry("Error inicializando tareas: " & ex.Message, EventLogEntryType.Error, LOG_ERROR)
         End Try
     End Sub
     Private Sub _inicializaTodo()
@@ -219,8 +218,7 @@ Public Class SrvImprimir
 
             Dim pFrecuencia As Integer = My.Settings.Frecuencia
 
-            Me._timer = Nothing
-            ' Frecuencia below 1 creates the timer stopped, so it never fires.
+            ' Con Frecuencia menor que 1 el temporizador se crea parado y no salta nunca.
             Dim pEspera As Integer = If(pFrecuencia < 1, Threading.Timeout.Infinite, pFrecuencia)
             Me._timer = New Threading.Timer(pCallback, Nothing, pEspera, pEspera)
             If Me._timer IsNot Nothing Then
@@ -236,7 +234,7 @@ Public Class SrvImprimir
                 Me._timer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
             End If
 
-            Me.LogServicio.WriteEntry("Impresion_Ahora._inicializaTodo: " & ex.Message.ToString(), EventLogEntryType.Error, LOG_ERROR)
+            Me.LogServicio.WriteEntry("Impresion_Ahora._inicializaTodo: " & ex.Message, EventLogEntryType.Error, LOG_ERROR)
         End Try
     End Sub
 
@@ -254,7 +252,7 @@ Public Class SrvImprimir
             Me._inicializaTodo()
 
         Catch ex As Exception
-            Me.LogServicio.WriteEntry("Impresion_Ahora._ejecutaTodasAcciones: " & ex.Message.ToString(), EventLogEntryType.Error, LOG_ERROR)
+            Me.LogServicio.WriteEntry("Impresion_Ahora._ejecutaTodasAcciones: " & ex.Message, EventLogEntryType.Error, LOG_ERROR)
         End Try
     End Sub
 
@@ -360,9 +358,6 @@ Public Class SrvImprimir
             If pDT IsNot Nothing Then
                 For Each pRow As DataRow In pDT.Rows
                     pEjecutar = False
-                    pPreEjecucion = ""
-                    pPostEjecucion = ""
-                    pComprobacionEjecucion = ""
 
                     pPreEjecucion = pRow("PreEjecucion").ToString
 
@@ -518,7 +513,7 @@ Public Class SrvImprimir
             Return True
 
         Catch ex As Exception
-            Me.LogServicio.WriteEntry("Impresion_Ahora.ImprimirEnviarObjeto (Listado " & CStr(aIdListado) & "):" & ex.Message, EventLogEntryType.Error, LOG_ERROR)
+            Me.LogServicio.WriteEntry("Impresion_Ahora.ImprimirEnviarObjeto (Listado " & aIdListado & "):" & ex.Message, EventLogEntryType.Error, LOG_ERROR)
             aError = ex.Message
             Return False
         End Try
@@ -557,7 +552,6 @@ Public Class SrvImprimir
             Me.LogServicio.Log = eventLogsName
         Catch ex As Exception
             Dim filePath As String = "Log.txt"
-            Dim fileExists As Boolean = File.Exists(filePath)
 
             Using sw As StreamWriter = New StreamWriter(File.Open(filePath, FileMode.Append))
                 sw.WriteLine(Date.Now & ex.Message)
