@@ -133,6 +133,8 @@ Public Class FirmaTests
                             Dim lCuerpo As New MemoryStream()
                             lContexto.Request.InputStream.CopyTo(lCuerpo)
                             lContexto.Response.StatusCode = aEstado
+                            ' Sin keep-alive la conexión se cierra con la respuesta: al cerrar la escucha no queda otra respuesta en ella.
+                            lContexto.Response.KeepAlive = False
                             lContexto.Response.ContentLength64 = aRespuesta.Length
                             lContexto.Response.OutputStream.Write(aRespuesta, 0, aRespuesta.Length)
                             lContexto.Response.Close()
